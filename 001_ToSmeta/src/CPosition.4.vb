@@ -96,7 +96,7 @@ Partial Class CPosition
                 retVal.Add(SmetaRUPosition)
 
                 For Each resource In Resources
-                    SmetaRUPosition.Elements("Resources").Elements("SmetaResources").Single.Add(resource.AsSmetaRUSmetaResourceRes)
+                    SmetaRUPosition.Elements("Resources").Elements("SmetaResources").Single.Add(resource.AsSmetaRUSmetaResource)
                     SmetaRUPosition.Elements("Resources").Elements("EtalonResources").Single.Add(resource.AsSmetaRUEtalonResource)
                     For Each SmetaRUPodstroka In resource.AsSmetaRUPodstrokaRes
                         Podstroka_Count += 1

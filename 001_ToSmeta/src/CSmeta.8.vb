@@ -26,7 +26,7 @@ Partial Public Class CSmeta
         Dim s As String = ""
         ' The work-type parameter is required only when Ed_izem_koeff is set.
         If Ed_izem_koeff IsNot Nothing Then
-            Dim Vids_Rab = Fxml.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
+            Dim Vids_Rab = XSmeta.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
             If Vids_Rab Is Nothing Then
                 s += "Отсуствует параметр ""Виды работ 2001г""" & vbCrLf
             End If
@@ -39,7 +39,7 @@ Partial Public Class CSmeta
     Public Sub UpdateER()
         ' Isn_Var.Count is the character count, so an empty Isn_Var leaves the document unchanged.
         If Isn_Var.Count = 0 Then Return
-        Dim Vids_Rab = Fxml.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
+        Dim Vids_Rab = XSmeta.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
         Dim NrspFile = Vids_Rab.Attribute("NrspFile").Value
         ' A file name containing NR_2001 gets ER_2001 in its place; a name without NR_2001 stays
         ' as it is.
@@ -68,7 +68,7 @@ Partial Public Class CSmeta
 
             ' Each Simple step whose Name contains Winword gets a TemplateName item for
             ' ER_2001.doc, and a repeated call adds another one.
-            For Each i In Fxml.Root.Descendants("DataProcessing").FirstOrDefault().Descendants("Simple")
+            For Each i In XSmeta.Root.Descendants("DataProcessing").FirstOrDefault().Descendants("Simple")
                 If i.Element("Name").Value.Contains("Winword") Then
 
                     i.Add(New XElement("Item", New XAttribute("Name", "TemplateName"), "ER_2001.doc"))
@@ -89,7 +89,7 @@ Partial Public Class CSmeta
         ' Pre_Calculate runs before the base item is looked up.
         Pre_Calculate()
 
-        Dim Vids_Rab = Fxml.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
+        Dim Vids_Rab = XSmeta.Root.Descendants("Parameters").FirstOrDefault().Descendants("Param").Where(Function(x) x.Attribute("Type") IsNot Nothing AndAlso x.Attribute("Type").Value = "Виды работ 2001г").FirstOrDefault()
         Dim Value = Vids_Rab.Descendants("List").Descendants("Item").Where(Function(x) x.Attribute("Value").Value = Isn_Var).FirstOrDefault()
         If Value IsNot Nothing Then
             ' Same climb as in UpdateER, to the nearest item marked Base.
@@ -153,7 +153,7 @@ Partial Public Class CSmeta
         Next
     End Sub
     Private Function IsSecondaryResourse() As Boolean
-        Dim xx = Fxml.Root.Descendants("Parameters").FirstOrDefault().Decendant("Param", "Type", "Вторичные ресурсы").FirstOrDefault()
+        Dim xx = XSmeta.Root.Descendants("Parameters").FirstOrDefault().Decendant("Param", "Type", "Вторичные ресурсы").FirstOrDefault()
         ' A missing "Вторичные ресурсы" parameter counts as included; otherwise Include must equal
         ' True, compared without case.
         If xx Is Nothing Then Return True

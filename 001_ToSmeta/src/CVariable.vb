@@ -71,7 +71,7 @@ Public Class CVariable
         End Set
     End Property
 
-    Public ReadOnly Property Formula As String
+    Public ReadOnly Property Formula As String Implements ISRUReplace.Formula
         Get
             Return GDFormula
         End Get

@@ -48,6 +48,11 @@ Class CIdentifer
     Public ResType As String
     Public GDValue As String = 0
     Public Parent As CIdentifer = Nothing
+    Public ReadOnly Property Name As String
+        Get
+            Return GDFormula
+        End Get
+    End Property
     Public ReadOnly Property SRUFormula As String
         Get
 
@@ -90,7 +95,7 @@ Class CIdentifer
         End Set
     End Property
 
-    ReadOnly Property Formula As String
+    ReadOnly Property Formula As String Implements ISRUReplace.Formula
         Get
             Return GDValue
         End Get

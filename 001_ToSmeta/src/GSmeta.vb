@@ -46,7 +46,7 @@ Public Class GSmeta
                 AsGrandXMLList = New List(Of XDocument)
                 ' LocalSmets is evaluated once here and yields the local estimates in the order of
                 ' the ObjStructElemLS elements.
-                For Each LSet In LocalSmets
+                For Each LSet As GElemLS In LocalSmets
                     ' VRS must be replaced before GetTemplXML, because the template embeds
                     ' VRS.Vids_Rab when it is built.
                     VRS = New GVR(XObject.Elements("Object").Elements("StructElems").Single)

@@ -19,4 +19,17 @@ Partial Public Class GVR
     Private ReadOnly DefId As String
     Private ReadOnly _GSIds() As String
 
+    ''' <summary>
+    ''' Reads the work-type catalog, its rates file and the formula mapping from the Data folder.
+    ''' </summary>
+    Public Sub New(StructElems As XElement)
+        MyBase.New(StructElems)
+        _VRSR = LoadData("VRtoSR.xml")
+        _CatFile = LoadData("Vid_Rab.xml")
+        CatFileName = "Vid_Rab.xml"
+        NrspFileName = _CatFile.Root.@DefaultNrspFile
+        _NrspFile = LoadData(NrspFileName)
+        DefId = _CatFile.Root.@Default
+    End Sub
+
 End Class

@@ -68,31 +68,31 @@ namespace ConvertGS
                     break;
                 case '2':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_SmetaRu));
+                    Console.WriteLine(ToFormat(EType.eSmetaRUXML));
                     break;
                 case '3':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_Atomsmeta));
+                    Console.WriteLine(ToFormat(EType.eAtomXML));
                     break;
                 case '4':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_Granda));
+                    Console.WriteLine(ToFormat(EType.eGrandXML));
                     break;
                 case '5':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_ResSmetaRu));
+                    Console.WriteLine(ToFormat(EType.eSmetaRUXMLRes));
                     break;
                 case '6':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_ResAtomsmeta));
+                    Console.WriteLine(ToFormat(EType.eAtomXMLRes));
                     break;
                 case '7':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_Auto_ResSmetaRu));
+                    Console.WriteLine(ToFormat(EType.eSmetaRUXMLAll));
                     break;
                 case '8':
                     Console.Clear();
-                    Console.WriteLine(ToFormat(EType.XML_Auto_ResAtomsmeta));
+                    Console.WriteLine(ToFormat(EType.eAtomXMLAll));
                     break;
                 case '9':
                     Console.Clear();
@@ -299,8 +299,8 @@ namespace ConvertGS
 
         /// <summary>
         /// Expects args[1] as the input file, args[2] as the output folder and an optional args[3]
-        /// switch: "-r" selects XML_ResSmetaRu, "-b" XML_SmetaRu, "-e" XML_Granda, and "-en"
-        /// XML_Granda with the extra true argument; with no switch, XML_SmetaRu is used.
+        /// switch: "-r" selects eSmetaRUXMLRes, "-b" eSmetaRUXML, "-e" eGrandXML, and "-en"
+        /// eGrandXML with the extra true argument; with no switch, eSmetaRUXML is used.
         /// </summary>
         private static void RunAsCmd(string[] args)
         {
@@ -313,28 +313,28 @@ namespace ConvertGS
             int result = 0;
             if (args.Length == 3)
             {
-                result = smt.SaveAs(EType.XML_SmetaRu, args[2]);
+                result = smt.SaveAs(EType.eSmetaRUXML, args[2]);
             }
             else
             {
                 if (args[3] == "-r")
                 {
-                    result = smt.SaveAs(EType.XML_ResSmetaRu, args[2]);
+                    result = smt.SaveAs(EType.eSmetaRUXMLRes, args[2]);
                 }
 
                 if (args[3] == "-b")
                 {
-                    result = smt.SaveAs(EType.XML_SmetaRu, args[2]);
+                    result = smt.SaveAs(EType.eSmetaRUXML, args[2]);
                 }
 
                 if (args[3] == "-e")
                 {
-                    result = smt.SaveAs(EType.XML_Granda, args[2]);
+                    result = smt.SaveAs(EType.eGrandXML, args[2]);
                 }
 
                 if (args[3] == "-en")
                 {
-                    result = smt.SaveAs(EType.XML_Granda, args[2], true);
+                    result = smt.SaveAs(EType.eGrandXML, args[2], true);
                 }
             }
             // The SaveAs result is passed on as the exit code, so callers can detect failure by a
