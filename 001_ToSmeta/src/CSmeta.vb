@@ -131,6 +131,7 @@ Partial Public Class CSmeta
     ''' is made.
     ''' </summary>
     Public Sub New(MemStream As MemoryStream, FileName As String)
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
         FPath = FileName
         FType = GetSmetaType(MemStream, Path.GetExtension(FileName))
         Smeta = Me

@@ -3,24 +3,78 @@ Imports ToSmeta
 Public Class CSmetaTests
     Private Shared ReadOnly Samples As String = Path.Combine(AppContext.BaseDirectory, "samples")
 
+    Private Shared Function Load(name As String) As CSmeta
+        Return New CSmeta(Path.Combine(Samples, name))
+    End Function
+
+    Private Shared Function Text(stream As MemoryStream) As String
+        Return Encoding.GetEncoding(1251).GetString(stream.ToArray())
+    End Function
+
     <Fact>
     Public Sub GrandSmetaXmlIsClassified()
-        Dim smt As New CSmeta(Path.Combine(Samples, "grand.xml"))
+        Dim smt = Load("grand.xml")
         Assert.Equal(EType.eGrandXML, smt.FileType)
         Assert.True(smt.Supported)
+        Assert.Equal(2, smt.PosCount)
+    End Sub
+
+    <Theory>
+    <InlineData("grand.gsfx", EType.eGrandGSFX, True)>
+    <InlineData("smetaru.xml", EType.eSmetaRUXML, True)>
+    <InlineData("note.txt", EType.eUnknown, False)>
+    <InlineData("missing.xml", EType.eNotFound, False)>
+    Public Sub FilesAreClassifiedBySignatureAndExtension(name As String, type As EType, supported As Boolean)
+        Dim smt = Load(name)
+        Assert.Equal(type, smt.FileType)
+        Assert.Equal(supported, smt.Supported)
     End Sub
 
     <Fact>
-    Public Sub UnknownFileIsNotSupported()
-        Dim smt As New CSmeta(Path.Combine(Samples, "note.txt"))
-        Assert.False(smt.Supported)
+    Public Sub StreamIsClassifiedByItsFileName()
+        Dim bytes = File.ReadAllBytes(Path.Combine(Samples, "grand.gsfx"))
+        Assert.Equal(EType.eGrandGSFX, New CSmeta(New MemoryStream(bytes), "a.gsfx").FileType)
+        Assert.Equal(EType.eUnknown, New CSmeta(New MemoryStream(bytes), "a.zip.txt").FileType)
     End Sub
 
     <Fact>
     Public Sub SaveAsNameGivesDocumentAndReport()
-        Dim smt As New CSmeta(Path.Combine(Samples, "grand.xml"))
-        Dim files = smt.SaveAs(EType.eSmetaRUXML.ToString())
-        Assert.Contains("Отчет.txt", files.Keys)
-        Assert.Equal(2, files.Count)
+        Dim files = Load("grand.xml").SaveAs(EType.eSmetaRUXML.ToString())
+        Assert.Equal({"grand.xml(базисная).xml", "Отчет.txt"}, files.Keys.OrderBy(Function(k) k).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SmetaRUExportHoldsPositionsPricesAndGenerator()
+        Dim doc = XDocument.Parse(Text(Load("grand.xml").SaveAs("eSmetaRUXML")("grand.xml(базисная).xml")))
+        Assert.Contains("Smeta.RU", doc.Root.@Generator)
+        Dim pos = doc.Descendants("Position").Where(Function(p) p.@NAME = "Разработка грунта").Single()
+        Assert.Equal("0.5", pos.Element("Obj_Position_Params").Element("SKOLL").Value)
+        Dim cost = pos.Element("PositionCosts").Element("CostLevel_Pos")
+        Assert.Equal({"100", "700", "50", "200"}, {cost.Element("BB").Value, cost.Element("BC").Value, cost.Element("BD").Value, cost.Element("BE").Value})
+    End Sub
+
+    <Fact>
+    Public Sub AllTypeGivesBaseAndResourceDocuments()
+        Dim files = Load("grand.gsfx").SaveAs("eAtomXMLAll")
+        Assert.Contains("grand.gsfx(базисная).xml", files.Keys)
+        Assert.Contains("grand.gsfx(ресурсная).xml", files.Keys)
+    End Sub
+
+    <Fact>
+    Public Sub SmetaRUFileConvertsToGrandSmeta()
+        Dim files = Load("smetaru.xml").SaveAs("eGrandXML")
+        Dim grand = files.Where(Function(f) f.Key <> "Отчет.txt").Single()
+        Dim doc = XDocument.Parse(Text(grand.Value))
+        Assert.Equal("GrandSmeta", doc.Root.@Generator)
+        Assert.Equal(2, doc.Descendants("Position").Count())
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsToFolderWritesFilesOrReturnsError()
+        Dim dir = Directory.CreateTempSubdirectory().FullName
+        Dim smt = Load("grand.xml")
+        Assert.Equal(0, smt.SaveAs(EType.eSmetaRUXMLRes, dir))
+        Assert.True(File.Exists(Path.Combine(dir, "grand.xml(ресурсная).xml")))
+        Assert.NotEqual(0, Load("grand.xml").SaveAs(EType.eSmetaRUXML, Path.Combine(dir, "no", "such")))
     End Sub
 End Class
