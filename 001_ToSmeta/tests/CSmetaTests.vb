@@ -51,6 +51,8 @@ Public Class CSmetaTests
         Assert.Equal("0.5", pos.Element("Obj_Position_Params").Element("SKOLL").Value)
         Dim cost = pos.Element("PositionCosts").Element("CostLevel_Pos")
         Assert.Equal({"100", "700", "50", "200"}, {cost.Element("BB").Value, cost.Element("BC").Value, cost.Element("BD").Value, cost.Element("BE").Value})
+        ' overhead and profit of the position's work type
+        Assert.Equal({"95", "50"}, {cost.Element("EJ").Value, cost.Element("EK").Value})
     End Sub
 
     <Fact>
@@ -66,7 +68,10 @@ Public Class CSmetaTests
         Dim grand = files.Where(Function(f) f.Key <> "Отчет.txt").Single()
         Dim doc = XDocument.Parse(Text(grand.Value))
         Assert.Equal("GrandSmeta", doc.Root.@Generator)
-        Assert.Equal(2, doc.Descendants("Position").Count())
+        Dim pos = doc.Descendants("Position").ToList()
+        Assert.Equal(2, pos.Count)
+        Assert.Equal("0.5", pos(0).@Quantity)
+        Assert.Equal("95", pos(0).Element("CustomNPCurr").@Nacl)
     End Sub
 
     <Fact>
