@@ -56,6 +56,16 @@ Public Class CSmetaTests
     End Sub
 
     <Fact>
+    Public Sub IndexAndSurchargeBecomeUserTotals()
+        Dim doc = XDocument.Parse(Text(Load("grand.xml").SaveAs("eSmetaRUXML")("grand.xml(базисная).xml")))
+        Dim u = doc.Root.Element("Object").Element("Itogs").Elements("UserItog").ToList()
+        Assert.Equal(3, u.Count)
+        Assert.EndsWith("*7.5", u(0).Element("FORMULA").Value)
+        Assert.Equal($"{{I{u(0).@ID}}}*1.5/100", u(1).Element("FORMULA").Value)
+        Assert.Equal($"{{I{u(0).@ID}}}+{{I{u(1).@ID}}}", u(2).Element("FORMULA").Value)
+    End Sub
+
+    <Fact>
     Public Sub AllTypeGivesBaseAndResourceDocuments()
         Dim files = Load("grand.gsfx").SaveAs("eAtomXMLAll")
         Assert.Contains("grand.gsfx(базисная).xml", files.Keys)
