@@ -297,10 +297,9 @@ Partial Public Class CSmeta
     ''' <param name="attr">номер аттрибута для ситуации, когда требуется обращение к коллекции аттрибутов текущего элемента</param>
     Friend Function GsDocSignatures(id As EGsDocSignatures, Optional attr As EGsDocSignaturesAttr = Nothing) As String
         Try
-            ' Items match when ID equals the enum name from id.ToString(), compared
-            ' case-insensitively under Option Compare Text.
+            ' Items match when ID equals the enum's number, id.ToString("D").
             Dim x = XSmeta.Elements("Document").Elements("GsDocSignatures").Elements("Item") _
-                     .Where(Function(s) s.@ID = id.ToString())
+                     .Where(Function(s) s.@ID = id.ToString("D"))
             ' attr defaults to Nothing, which is 0, and that selects the item's own Value. Several
             ' items with the same ID make SingleOrDefault throw, and the catch returns Nothing.
             If (attr = 0) Then Return x.SingleOrDefault.@Value

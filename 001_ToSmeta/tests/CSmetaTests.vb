@@ -84,6 +84,18 @@ Public Class CSmetaTests
         Assert.Equal("95", pos(0).Element("CustomNPCurr").@Nacl)
     End Sub
 
+    <Theory>
+    <InlineData("eSmetaRUXML", "grand.xml(базисная).xml")>
+    <InlineData("eSmetaRUXMLRes", "grand.xml(ресурсная).xml")>
+    Public Sub SmetaRUExportConvertsBackToGrandSmeta(type As String, name As String)
+        Dim sru = Load("grand.xml").SaveAs(type)(name)
+        Dim files = New CSmeta(New MemoryStream(sru.ToArray()), name).SaveAs("eGrandXML")
+        Dim doc = XDocument.Parse(Text(files.Where(Function(f) f.Key <> "Отчет.txt").Single().Value))
+        Assert.Equal(2, doc.Descendants("Position").Count())
+        Dim region = doc.Root.Element("RegionInfo")
+        Assert.Equal({"ГЭСН-2020, ФЕР-2020 (с Изм. 1-9)", "77"}, {region.@RegionName, region.@AdmRegionCode})
+    End Sub
+
     <Fact>
     Public Sub SaveAsToFolderWritesFilesOrReturnsError()
         Dim dir = Directory.CreateTempSubdirectory().FullName
