@@ -1,6 +1,6 @@
 ' STAND-IN for the estimating program that loads ToSmeta as a plug-in: its calculation engine,
-' its normative base (ER/NR rate files) and its folders of additional parameters. It lets
-' CheckER2001, UpdateER and UpdateDocProperties run outside that program.
+' its normative base (ER/NR rate files; ER_2001.xml beside this file) and its folders of
+' additional parameters. It lets CheckER2001, UpdateER and UpdateDocProperties run outside that program.
 Partial Public Class CSmeta
 
     ''' <summary>
@@ -28,11 +28,29 @@ Partial Public Class CSmeta
     End Sub
 
     ''' <summary>
-    ''' The ER_2001 rate sections are in the host's normative base, which is not here: no entry.
+    ''' Entry Isn of the rate file NrspFile, found under the program folder (the stand-in's own
+    ''' ER_2001.xml): its section Isn_Razd. No file or no entry: Nothing.
     ''' </summary>
     Private Function GetER_ttu(NrspFile As String, Isn As String) As Object
-        Return Nothing
+        Dim f = Directory.EnumerateFiles(AppContext.BaseDirectory, Path.GetFileName(NrspFile), SearchOption.AllDirectories).FirstOrDefault()
+        If f Is Nothing Then Return Nothing
+        Dim Ttu = XDocument.Load(f).Root.Elements().FirstOrDefault(Function(x) x.@Isn = Isn)
+        If Ttu Is Nothing Then Return Nothing
+        Return New ER_ttu With {.Isn_Razd = Ttu.@Isn_Razd}
     End Function
+
+    Friend Class ER_ttu
+        Public Property Isn_Razd As String
+        Public ReadOnly Property TtuList As New TtuList
+    End Class
+
+    Friend Class TtuList
+        ''' <summary>
+        ''' The host recalculates the regional prices of the section's rates; here they stay.
+        ''' </summary>
+        Public Sub CalculateRegional()
+        End Sub
+    End Class
 
     ''' <summary>
     ''' The host sets overhead and profit rates from its normative base, which is not here.

@@ -96,6 +96,20 @@ Public Class CSmetaTests
         Assert.Equal({"ГЭСН-2020, ФЕР-2020 (с Изм. 1-9)", "77"}, {region.@RegionName, region.@AdmRegionCode})
     End Sub
 
+    <Theory>
+    <InlineData("11", "ER_2001.xml", "101")>
+    <InlineData("12", "NR_2001.xml", "10")>
+    Public Sub UpdateERSwitchesToER2001WhenTheRateFileHoldsTheVariant(isnVar As String, nrspFile As String, baseValue As String)
+        Dim xml = "<?xml version='1.0' encoding='windows-1251'?><Document Generator='GrandSmeta' DocumentType='{2B0470FD-477C-4359-9F34-EEBE36B7D340}'><Parameters><Param Type='Виды работ 2001г' NrspFile='NR_2001.xml'><List>" &
+            $"<Item Value='10' Options='Base'><List><Item Value='{isnVar}' Options=''/></List></Item></List></Param></Parameters>" &
+            "<DataProcessing><Simple><Name>Winword</Name></Simple></DataProcessing><Chapters/></Document>"
+        Dim smt = New CSmeta(New MemoryStream(Encoding.GetEncoding(1251).GetBytes(xml)), "er.xml") With {.Isn_Var = isnVar}
+        smt.UpdateER()
+        Dim param = XDocument.Parse(Text(smt.SaveAs("eGrandXML").First(Function(f) f.Key <> "Отчет.txt").Value)).Descendants("Param").Single()
+        Assert.Equal(nrspFile, param.@NrspFile)
+        Assert.Equal(baseValue, param.Element("List").Element("Item").@Value)
+    End Sub
+
     <Fact>
     Public Sub SaveAsToFolderWritesFilesOrReturnsError()
         Dim dir = Directory.CreateTempSubdirectory().FullName
