@@ -227,7 +227,7 @@ Partial Class CChapter
             cl = New XElement("CostLevel_Itog")
             cl.Add(New XAttribute("ID", Module1.Smeta.SmetaRUVC2))
             With cl
-              .Add(New XElement("ITOG", vbLf & "0"))
+              .Add(New XElement("ITOG", "0"))
               .Add(New XElement("CALC_INFO", "0"))
             End With
             .Add(cl)
@@ -310,7 +310,7 @@ Partial Class CChapter
             End With
             .Add(cl)
 
-            .Add(New XElement("ATYPE", vbLf & "227"))
+            .Add(New XElement("ATYPE", "227"))
             .Add(New XElement("NUMBER", "6"))
             Dim vid = New XElement("VID")
             With vid

@@ -216,9 +216,8 @@ Class CIndex
                 ' were already stripped. Here ФССЦпг01-01-01-001 becomes т01-01-01-001.
                 Value = Text.RegularExpressions.Regex.Replace(Value, "^ФССЦпгт|^ФССЦпг|^ТССЦпгт|^ТССЦпг", "т")
 
-                ' Keeps 42 characters starting from the second one, so the first character is
-                ' dropped as well.
-                If Value.Length > 42 Then Value = Value.Substring(1, 42)
+                ' Keeps the first 42 characters.
+                If Value.Length > 42 Then Value = Value.Substring(0, 42)
                 Return Value
             Else
                 Return ""

@@ -246,12 +246,12 @@ Friend Class CK
                 If Formula.Contains("МАТ=") Then
                     vs = Formula.Split(";"c)
                     ' For "МАТ=1.2;ЗП=1.1" this picks the first part containing "МАТ=" and drops
-                    ' its first four characters, giving "1.2" without the comma replacement.
-                    Return vs.Where(Function(ff) ff.Contains("МАТ=")).First.Substring(4)
+                    ' its first four characters, giving "1,2" after the comma replacement.
+                    Return vs.Where(Function(ff) ff.Contains("МАТ=")).First.Substring(4).Replace(".", ",")
 
                 ElseIf Formula.Contains("ПЗ=") Then
                     vs = Formula.Split(";"c)
-                    Return vs.Where(Function(ff) ff.Contains("ПЗ=")).First.Substring(3)
+                    Return vs.Where(Function(ff) ff.Contains("ПЗ=")).First.Substring(3).Replace(".", ",")
 
                 End If
 

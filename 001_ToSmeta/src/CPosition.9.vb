@@ -42,15 +42,16 @@ Partial Class CPosition
             End If
             ' Closing brackets left without a partner are dropped here.
             f = CStr(f.Replace(")", ""))
-            ' Splitting tries +, then -, then /, then *, so the operator found first binds
+            ' Splitting tries +, then -, then *, then /, so the operator found first binds
             ' loosest. "2*3+4" splits at + into "2*3" and "4", giving 6 + 4 = 10. "8/2*2" splits
-            ' at / into "8" and "2*2", giving 8 / 4 = 2.
+            ' at * into "8/2" and "2", giving 4 * 2 = 8. A minus right after *, / or - is the
+            ' sign of a substituted negative bracket, so "2*-2" is not split at it.
             Dim a() = Regex.Split(f, "\+")
             If a.Count() = 1 Then
-                a = Regex.Split(f, "\-")
+                a = Regex.Split(f, "(?<![*/-])\-")
                 If a.Count() = 1 Then
                     a = Regex.Split(f, "\/")
-                    If a.Count() = 1 Then
+                    If a.Count() = 1 OrElse f.Contains("*") Then
                         a = Regex.Split(f, "\*")
                         ' Text that is not a number and holds no operator, such as a bare name,
                         ' yields "".

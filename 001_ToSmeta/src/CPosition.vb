@@ -129,12 +129,12 @@ Partial Class CPosition
   Public ReadOnly Property SmetaRUNDS As XElement
     Get
       Try
-        ' Dots become commas, so an MT formula ending in "/1.2" matches. If the PriceBase formula
-        ' is missing, the exception returns Nothing without checking PriceCurr.
-        If PriceLevel = "2001" AndAlso Text.RegularExpressions.Regex.IsMatch(XObject.Elements("PriceBase").Elements("Fx").@MT.Replace(".", ","), "/1,2$") Then
+        ' Dots become commas, so an MT formula ending in "/1.2" matches. A missing formula reads
+        ' as empty text.
+        If PriceLevel = "2001" AndAlso Text.RegularExpressions.Regex.IsMatch(If(XObject.Elements("PriceBase").Elements("Fx").@MT, "").Replace(".", ","), "/1,2$") Then
           Dim X As New XElement("NDS") : X.Add("20") : Return X
         End If
-        If Text.RegularExpressions.Regex.IsMatch(XObject.Elements("PriceCurr").Elements("Fx").@MT.Replace(".", ","), "/1,2$") Then
+        If Text.RegularExpressions.Regex.IsMatch(If(XObject.Elements("PriceCurr").Elements("Fx").@MT, "").Replace(".", ","), "/1,2$") Then
           Dim X As New XElement("NDS") : X.Add("20") : Return X
         End If
       Catch ex As Exception

@@ -126,7 +126,7 @@ Partial Friend Class CResource
                                          <PB><%= Parent.SmetaRUSP %></PB>
                                          <PC>1</PC>
                                          <PD>1</PD>
-                                         <ITOGO>3119</ITOGO>
+                                         <ITOGO>0</ITOGO>
                                          <R_PR>0</R_PR>
                                          <RC_16>0</RC_16>
                                          <RE_16>0</RE_16>
@@ -323,7 +323,7 @@ Partial Friend Class CResource
                                            <PB><%= Parent.SmetaRUSP %></PB>
                                            <PC>1</PC>
                                            <PD>1</PD>
-                                           <ITOGO>3119</ITOGO>
+                                           <ITOGO>0</ITOGO>
                                            <R_PR>0</R_PR>
                                            <RC_16>0</RC_16>
                                            <RE_16>0</RE_16>

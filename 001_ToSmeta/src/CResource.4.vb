@@ -150,7 +150,7 @@ Partial Friend Class CResource
         Get
             Dim val As String = XObject.@Code
             If val IsNot Nothing Then
-                If val.Length > 41 Then
+                If val.Length > 40 Then
                     Return val.Substring(0, 40)
                 ElseIf val = "2" And Smeta.RegionName.StartsWith("ФСНБ-2022") And SmetaRURABMAT = "1" Then
                     Return "4-100-00"

@@ -116,11 +116,10 @@ Partial Friend Class CResource
 
             Dim Ress As New List(Of XElement)
             For Each Res In Me.Resources
-                If Not Me.Deleted Then
-                    ' First takes the head of each nested resource's array. Because a resource's
-                    ' own record is appended last, the head is that resource's record only when it
-                    ' has no nested resources of its own.
-                    Ress.Add(Res.AsSmetaRUSmetaResource.First)
+                If Not Res.Deleted Then
+                    ' Each nested resource's array holds its own nested records followed by its
+                    ' own record, and the whole array is taken; deleted ones are left out.
+                    Ress.AddRange(Res.AsSmetaRUSmetaResource)
                 End If
             Next
             Dim XCostLevel_Res As XElement = Nothing

@@ -77,6 +77,8 @@ Partial Public Class CSmeta
                 Obj_Params.Elements("TR").Elements("Vars").Elements("Var").Where(Function(x) x.Attribute("VARC").Value = "NRSPOK").First.Elements("VAR_ITOG").First.SetAttributeValue("VALUE", SmetaRUNRSPOKR)
             End If
 
+            ' Entries of an earlier build are dropped first; the fixed text replacements stay.
+            SRUFormulaReplace.RemoveAll(Function(r) TypeOf r IsNot CReplace)
             GetIdfs()
             GetVars()
             ' Variables and identifiers are pooled before sorting, so their final order follows
@@ -97,6 +99,7 @@ Partial Public Class CSmeta
 
             Dim Itogslist = ItogsRes
 
+            SRULimitReplace.Clear()
             SRULimitReplace.AddRange(VariableList)
             SRULimitReplace.AddRange(SRUtoGStandardItogs)
             ' Standard totals come from the structure-level Itogs here and from the object-level
@@ -162,6 +165,8 @@ Partial Public Class CSmeta
                 Obj_Params.Elements("TR").Elements("Vars").Elements("Var").Where(Function(x) x.Attribute("VARC").Value = "NRSPOK").First.Elements("VAR_ITOG").First.SetAttributeValue("VALUE", SmetaRUNRSPOKR)
             End If
 
+            ' Entries of an earlier build are dropped first; the fixed text replacements stay.
+            SRUFormulaReplace.RemoveAll(Function(r) TypeOf r IsNot CReplace)
             GetIdfs()
             GetVars()
             SRUFormulaReplace.AddRange(VariableList)
@@ -178,6 +183,7 @@ Partial Public Class CSmeta
 
             Dim Itogslist = Itogs
 
+            SRULimitReplace.Clear()
             SRULimitReplace.AddRange(VariableList)
             SRULimitReplace.AddRange(SRUtoGStandardItogs)
             ' Same replacement order as the Res variant: variables, fixed standard-total

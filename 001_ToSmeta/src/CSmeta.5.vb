@@ -338,10 +338,9 @@ Partial Public Class CSmeta
     Public ReadOnly Property ElapsedTime() As String
         Get
             ' Reads the stopwatch whether or not it is running, and Hours drops whole days.
-            ' Example: 1:02:03.456 gives Milliseconds/10 = 45.6, formatted as "46", so the result
-            ' is "01:02:03.46".
+            ' Example: 1:02:03.456 gives Milliseconds\10 = 45, so the result is "01:02:03.45".
             Dim ExnTime As TimeSpan = StopWatch.Elapsed
-            Return String.Format("{0:00}:{1:00}:{2:00}.{3:00}", ExnTime.Hours, ExnTime.Minutes, ExnTime.Seconds, ExnTime.Milliseconds / 10)
+            Return String.Format("{0:00}:{1:00}:{2:00}.{3:00}", ExnTime.Hours, ExnTime.Minutes, ExnTime.Seconds, ExnTime.Milliseconds \ 10)
         End Get
     End Property
 

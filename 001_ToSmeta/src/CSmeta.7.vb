@@ -219,10 +219,10 @@ Partial Public Class CSmeta
                 Dim Posid As New CIdentifer With {.GDFormula = Position.@Identifier.ToUpper, .GDValue = Position.@Quantity}
                 IdetiferList.Add(Posid)
 
-                ' A resource qualifies if it has at least one of the six listed child elements;
-                ' its entry is named by joining identifiers, for example position "p1" with
-                ' resource "m2" gives "P1.M2".
-                For Each Resource As XElement In Position.Elements("Resources").Elements().Where(Function(VR) VR.Element("Mch") IsNot Nothing OrElse VR.Element("MatF") IsNot Nothing OrElse VR.Element("MatG") IsNot Nothing OrElse VR.Element("Matu") IsNot Nothing OrElse VR.Element("Tzm") IsNot Nothing OrElse VR.Element("Tzr") IsNot Nothing)
+                ' A resource qualifies if it has an Identifier and at least one of the six listed
+                ' child elements; its entry is named by joining identifiers, for example position
+                ' "p1" with resource "m2" gives "P1.M2".
+                For Each Resource As XElement In Position.Elements("Resources").Elements().Where(Function(VR) VR.Attribute("Identifier") IsNot Nothing AndAlso (VR.Element("Mch") IsNot Nothing OrElse VR.Element("MatF") IsNot Nothing OrElse VR.Element("MatG") IsNot Nothing OrElse VR.Element("Matu") IsNot Nothing OrElse VR.Element("Tzm") IsNot Nothing OrElse VR.Element("Tzr") IsNot Nothing))
                     ' The coefficient is chosen by the resource element's own name; any name other
                     ' than Tzr, Tzm or Mch keeps KMATN.
                     Dim ISVA As String = Pos.KMATN
@@ -244,10 +244,11 @@ Partial Public Class CSmeta
     End Sub
 
     ''' <summary>
-    ''' Appends one entry per Variable that has an Identifier, storing Value as the formula; the
-    ''' list is not cleared here, so each call adds entries again.
+    ''' Rebuilds the list with one entry per Variable that has an Identifier, storing Value as
+    ''' the formula.
     ''' </summary>
     Private Sub GetVars()
+        VariableList.Clear()
         For Each Position In From VR As XElement In XSmeta.Elements("Document").Elements("Variables").Elements("Variable") Where VR.Attribute("Identifier") IsNot Nothing Select New With {.Identifier = VR.@Identifier.Replace(",", "."), .Caption = VR.@Caption, .Value = VR.@Value}
             Me.VariableList.Add(New CVariable With {.Variable = Position.Identifier, .Caption = Position.Caption, .GDFormula = Position.Value})
         Next

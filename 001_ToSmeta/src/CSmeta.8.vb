@@ -93,15 +93,16 @@ Partial Public Class CSmeta
         Dim Value = Vids_Rab.Descendants("List").Descendants("Item").Where(Function(x) x.Attribute("Value").Value = Isn_Var).FirstOrDefault()
         If Value IsNot Nothing Then
             ' Same climb as in UpdateER, to the nearest item marked Base.
-            While Not Value.Attribute("Options").Value.Contains("Base")
+            While Value IsNot Nothing AndAlso Not Value.Attribute("Options").Value.Contains("Base")
                 Value = Value.Parent.Parent
             End While
         End If
 
         Dim Prl = DocProperties.Descendants("Item").Where(Function(x) x.Attribute("Name").Value = "GenerateResObj").FirstOrDefault()
-        If Prl IsNot Nothing Then
+        If Prl IsNot Nothing AndAlso Value IsNot Nothing Then
             For Each i In Prl.Descendants("Item").Where(Function(x) x.Attribute("Name").Value = "RegionalName")
-                ' Every RegionalName item under GenerateResObj receives the base item's value.
+                ' Every RegionalName item under GenerateResObj receives the base item's value;
+                ' without a base item they are left as they are.
                 i.SetAttributeValue("Value", Value.Attribute("Value").Value)
             Next
 

@@ -100,7 +100,7 @@ Partial Public Class CSmeta
             FType = EType.eNotFound
         Else
             Try
-                Using fs As New FileStream(FilePath, FileMode.Open)
+                Using fs As New FileStream(FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim Stream As New MemoryStream()
                     fs.Position = 0
                     fs.CopyTo(Stream)
@@ -337,7 +337,8 @@ Partial Public Class CSmeta
                             Tag = Regex.Replace(Tag, "[<>:\/|?*]", "_")
                             CurName = $"{CurName}-{Tag}"
                         End If
-                        Dim k = Dict.Keys.Where(Function(key) key = CurName).Count
+                        ' Counts the names already taken by this name or its numbered copies.
+                        Dim k = Dict.Keys.Where(Function(key) Regex.IsMatch(key, $"^{Regex.Escape(CurName)}(_\d+)?\.xml$", RegexOptions.IgnoreCase)).Count
                         If k > 0 Then
                             CurName = $"{CurName}_{k}"
                         End If

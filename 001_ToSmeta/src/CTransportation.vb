@@ -161,10 +161,11 @@ Class CTransportation
         Get
             Try
                 ' Quantity is parent mass times parent quantity divided by 1000, rounded to 5
-                ' decimals through Decimal. Dots become commas before CDbl, which parses with the
-                ' current culture, and the result is turned back into dot form. With a
-                ' decimal-comma culture, mass "2.5" and quantity "12" give 2.5*12/1000 = "0.03".
-                Return CStr(Math.Round(CDec(CDbl(Parent.Mass.Replace(".", ",")) * CDbl(Parent.SmetaRUQuantity.Replace(".", ",")) / 1000), 5)).Replace(",", ".")
+                ' decimals through Decimal. Dots become the current culture's decimal separator
+                ' before CDbl, and the result is turned back into dot form. Mass "2.5" and
+                ' quantity "12" give 2.5*12/1000 = "0.03".
+                Dim Sep = Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator
+                Return CStr(Math.Round(CDec(CDbl(Parent.Mass.Replace(".", Sep)) * CDbl(Parent.SmetaRUQuantity.Replace(".", Sep)) / 1000), 5)).Replace(",", ".")
             Catch Ex As Exception
                 ' Any failure, such as a missing or non-numeric mass or quantity, a null parent or
                 ' an overflow, yields "0" instead of an exception.

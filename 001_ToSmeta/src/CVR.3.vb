@@ -193,8 +193,8 @@ Partial Friend Class CVR
     Public ReadOnly Property NKR As String
         Get
             Try
-                ' Gated by CommonPKVk, like PKR, not by CommonNKVk.
-                If Smeta.CommonPKVk = True AndAlso XVR.@NKR IsNot Nothing Then
+                ' Gated by CommonNKVk, as PKR is by CommonPKVk.
+                If Smeta.CommonNKVk = True AndAlso XVR.@NKR IsNot Nothing Then
                     Return XVR.@NKR.Replace(".", ",")
                 End If
             Catch ex As Exception
@@ -376,8 +376,7 @@ Partial Friend Class CVR
 
 
     ''' <summary>
-    ''' Like SmetaRUCorrNR, but falls back to NKR when neither index branch applies; NKR itself is
-    ''' empty unless CommonPKVk is also on.
+    ''' Like SmetaRUCorrNR, but falls back to NKR when neither index branch applies.
     ''' </summary>
     Public ReadOnly Property SmetaRUCorrNRRes As String
         Get

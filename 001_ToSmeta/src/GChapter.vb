@@ -9,15 +9,17 @@ Public Class GChapter : Inherits GElement
     ReadOnly StructObj As XElement
     ''' <summary>
     ''' Shared across all instances and incremented on every construction, including the nested
-    ''' chapters created inside Positions, so a chapter's SysID is the running count at the moment
-    ''' its header is built.
+    ''' chapters created inside Positions; each chapter keeps the count of its own construction
+    ''' as its SysID.
     ''' </summary>
     Shared SysId As Integer
+    ReadOnly OwnSysId As Integer
 
     Sub New(ObjStructElemLS As XElement, StructElemLS As XElement)
         XObject = ObjStructElemLS
         StructObj = StructElemLS
         SysId += 1
+        OwnSysId = SysId
     End Sub
 
     Public ReadOnly Property AsGrandXML As XElement
@@ -39,7 +41,7 @@ Public Class GChapter : Inherits GElement
         End Get
     End Property
     Private Function GetTemplXML() As XElement
-        Dim e As XElement = <Chapter Caption=<%= GetValue("FULLNAME") %> SysID=<%= SysId.ToString %>></Chapter>
+        Dim e As XElement = <Chapter Caption=<%= GetValue("FULLNAME") %> SysID=<%= OwnSysId.ToString %>></Chapter>
         Return e
     End Function
 
@@ -69,7 +71,8 @@ Public Class GChapter : Inherits GElement
                 ' The sub-section's own position is added before its contents, which keeps
                 ' document order.
                 lst.Add(New GPosition(xLS))
-                lst.AddRange(GLS.Positions)
+                ' A sub-section without a structure element has no positions of its own.
+                If ST IsNot Nothing Then lst.AddRange(GLS.Positions)
             Next
 
             Return lst

@@ -89,12 +89,14 @@ Public Class GElement
 
 
         If val.Count = 1 Then
-            val = System.Text.RegularExpressions.Regex.Split(st, "\-")
+            ' A minus right after *, / or - is the sign of a substituted negative bracket.
+            val = System.Text.RegularExpressions.Regex.Split(st, "(?<![*/-])\-")
 
             If val.Count = 1 Then
                 val = System.Text.RegularExpressions.Regex.Split(st, "\/")
 
-                If val.Count = 1 Then
+                ' Products are split before quotients, so "6/3*2" is (6/3)*2 = 4.
+                If val.Count = 1 OrElse st.Contains("*") Then
                     val = System.Text.RegularExpressions.Regex.Split(st, "\*")
 
                     If val.Count = 1 Then

@@ -123,9 +123,9 @@ Public Class GK
             If Res Is Nothing Then Return Nothing
             Res = Evaluate(Res)
             ' The pattern matches the decimal separator and the digits up to the end. "1.12345"
-            ' gives ".12345", of length 6, and is flagged; "1.123" gives length 4 and is not. A
+            ' gives ".12345", of length 6, and is flagged; "1.1234" gives length 5 and is not. A
             ' value with no separator gives an empty match.
-            If Regex.Match(Res, "[.,]\d*$").Length > 4 Then
+            If Regex.Match(Res, "[.,]\d*$").Length > 5 Then
                 Log = "Документ содержит поправку к ЗП с более чем 4 знака после запятой. При загрузке она может быть округлена до 4 знаков (желтый флаг)"
                 _Flag = " Yellow"
             End If
@@ -137,7 +137,7 @@ Public Class GK
             Dim Res As String = GetValue("KC", Nothing, Nothing)
             If Res Is Nothing Then Return Nothing
             Res = Evaluate(Res)
-            If Regex.Match(Res, "[.,]\d*$").Length > 4 Then
+            If Regex.Match(Res, "[.,]\d*$").Length > 5 Then
                 Log = "Документ содержит поправку к ЭММ с более чем 4 знака после запятой. При загрузке она может быть округлена до 4 знаков (желтый флаг)"
                 _Flag = " Yellow"
             End If
@@ -149,7 +149,7 @@ Public Class GK
             Dim Res As String = GetValue("KB", Nothing, Nothing)
             If Res Is Nothing Then Return Nothing
             Res = Evaluate(Res)
-            If Regex.Match(Res, "[.,]\d*$").Length > 4 Then
+            If Regex.Match(Res, "[.,]\d*$").Length > 5 Then
                 Log = "Документ содержит поправку к МАТ с более чем 4 знака после запятой. При загрузке она может быть округлена до 4 знаков (желтый флаг)"
                 _Flag = " Yellow"
             End If

@@ -11,10 +11,11 @@ Public Class GPosition
     Inherits GElement
 #Region "Переменные"
     ''' <summary>
-    ''' Shared by every instance and raised by one in each constructor. GetTemplXML reads its value
-    ''' at build time, so SysID is the number of positions constructed up to that moment.
+    ''' Shared by every instance and raised by one in each constructor; each position keeps the
+    ''' count of its own construction as its SysID.
     ''' </summary>
     Private Shared SysId As Integer
+    Private ReadOnly OwnSysId As Integer
     ''' <summary>
     ''' Lazily filled by CostLevel_Pos. If the lookup throws, it stays Nothing and the lookup is
     ''' tried again on the next access.
@@ -32,6 +33,7 @@ Public Class GPosition
     Public Sub New(ByVal Obj As XElement)
         MyBase.XObject = Obj
         SysId += 1
+        OwnSysId = SysId
         _Type = GetValue("ATYPE", Nothing, "")
         ' Only the Position branch of AsGrandXML reads Vr, so headers and comments skip the VRPZ
         ' lookup.
@@ -89,9 +91,9 @@ Public Class GPosition
             ' KJ="301-77-322*1,15" На кладки подробнее< 3.68.0.
             ' KJ="(301-102-1501.1)*1,15" На кладки 3.68.0 и выше.
             If P1 IsNot Nothing Then
-                ' Removes a leading run of closing parentheses followed by an asterisk, so that
-                ' only the multiplier text is left.
-                P1 = Text.RegularExpressions.Regex.Replace(P1, "^\)*\*", "")
+                ' Removes a leading rate code, bare or in parentheses, or a leading run of closing
+                ' parentheses, with the asterisk after it, so that only the multiplier text is left.
+                P1 = Text.RegularExpressions.Regex.Replace(P1, "^(\(?[\d.]+(-[\d.]+)+)?\)*\*", "")
                 ' The strings are divided through implicit Double conversion with the current
                 ' culture, which is why dots are first turned into commas.
                 Dim K As Double = Math.Round(EJ.Replace(".", ",") / PA.Replace(".", ",") / P1.Replace(".", ","), 7)
@@ -140,7 +142,7 @@ Public Class GPosition
             ' KJ="301-77-322*1,15" На кладки подробнее< 3.68.0.
             ' KJ="(301-102-1501.1)*1,15" На кладки 3.68.0 и выше.
             If P1 IsNot Nothing Then
-                P1 = Text.RegularExpressions.Regex.Replace(P1, "^\)*\*", "")
+                P1 = Text.RegularExpressions.Regex.Replace(P1, "^(\(?[\d.]+(-[\d.]+)+)?\)*\*", "")
                 Dim K As Double = Math.Round(EJ.Replace(".", ",") / PA.Replace(".", ",") / P1.Replace(".", ","), 7)
                 If K = 1 Then
                     Return P1
@@ -273,7 +275,7 @@ Public Class GPosition
         ' Joins the Flags value from Vr with the flag from the corrections object.
         Tmpl.SetAttributeValue("ItemFlags", $"{GetValue("Flags", Vr, Nothing)}{Gk.Flag}")
         Tmpl.SetAttributeValue("Units", GetValue("EDIZM_NAME", Nothing, ""))
-        Tmpl.SetAttributeValue("SysID", SysId)
+        Tmpl.SetAttributeValue("SysID", OwnSysId)
         Tmpl.SetAttributeValue("DBComment", CMTS(1))
         Tmpl.SetAttributeValue("Quantity", SKOLL)
         Tmpl.SetAttributeValue("PriceLevel", PriceLevel)

@@ -89,7 +89,7 @@ Public Class GRes
 
 	Private ReadOnly Property TzrName As String
 		Get
-			' Exceptions, such as CDbl failing inside WorkClass, drop through to the NAME caption.
+			' Exceptions, and a grade-less TAB for the average grade, drop through to the NAME caption.
 			Try
 
 				If GrandSmeta.SmetaRUINDEX_SPOSOBRASCH_OBJ_ = "131083" Then
@@ -104,6 +104,7 @@ Public Class GRes
 						Case Else : FullCode = "Средний разряд работы"
 					End Select
 					If FullCode = "Средний разряд работы" Then
+						If WorkClass Is Nothing Then Return GetValue("NAME", Nothing, "")
 						Return $"{FullCode} {WorkClass}"
 					End If
 					If FullCode = "Техник" Or FullCode = "Инженер" Then
@@ -122,8 +123,10 @@ Public Class GRes
 		Get
 			If GrandSmeta.SmetaRUINDEX_SPOSOBRASCH_OBJ_ = "131083" Then
 				' CDbl drops leading zeros: "045" becomes "45", which has two digits and so
-				' becomes 4.5. A TAB that does not end in digits makes CDbl throw.
-				Dim FullCode As String = CStr(CDbl(Regex.Match(GetValue("TAB", Nothing, ""), "\d+$").Value))
+				' becomes 4.5. A TAB that does not end in digits has no grade.
+				Dim FullCode As String = Regex.Match(GetValue("TAB", Nothing, ""), "\d+$").Value
+				If FullCode = "" Then Return Nothing
+				FullCode = CStr(CDbl(FullCode))
 				If FullCode.Length = 2 Then
 					FullCode = CStr(CDbl(FullCode) / 10)
 				End If

@@ -152,7 +152,7 @@ Public Class GSmeta
     ''' </summary>
     Public ReadOnly Property LinkType As String
         Get
-            Dim ISCLC = GetValue("ISCLC", XObject.Elements("Object").Elements("Obj_Params").Elements("CalcParams").Single, "")
+            Dim ISCLC = GetValue("ISCLC", XObject.Elements("Object").Elements("Obj_Params").Elements("CalcParams").Single, "0")
             ' The string ISCLC is compared with integers, so it is converted to a number before
             ' the comparison.
             If ISCLC = 3 Or ISCLC = 7 Then

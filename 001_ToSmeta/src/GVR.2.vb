@@ -16,15 +16,14 @@ Partial Public Class GVR
         Get
             Try
                 Dim Vid_RabF = _CatFile.Root
-                ' The root must carry Default, Caption, ID and DefaultNrspFile. If one is absent,
-                ' Remove is called on Nothing, so the Catch logs the error and the getter yields
-                ' Nothing.
-                Vid_RabF.Attribute("Default").Remove()
-                Vid_RabF.Attribute("Caption").Remove()
-                Vid_RabF.Attribute("ID").Remove()
+                ' Default, Caption, ID and DefaultNrspFile are removed from the root; one already
+                ' removed by an earlier read is left as it is.
+                Vid_RabF.SetAttributeValue("Default", Nothing)
+                Vid_RabF.SetAttributeValue("Caption", Nothing)
+                Vid_RabF.SetAttributeValue("ID", Nothing)
                 Vid_RabF.SetAttributeValue("CatFile", CatFileName)
                 Vid_RabF.SetAttributeValue("NrspFile", NrspFileName)
-                Vid_RabF.Attribute("DefaultNrspFile").Remove()
+                Vid_RabF.SetAttributeValue("DefaultNrspFile", Nothing)
                 For Each vr In Vid_RabF.Descendants("Vid_Rab")
                     ' Only the first rates entry with the same ID is used, and work types without
                     ' one keep their catalog values. A rate attribute missing from that entry is

@@ -46,13 +46,14 @@ Partial Friend Class CPosition
                     If Fx IsNot Nothing Then
                         ' A formula with exactly one slash has its numerator multiplied factor by
                         ' factor, e.g. "10*2/3" gives 20; CDbl parses with the current culture and
-                        ' a bad factor ends in the Catch and "0".
+                        ' a factor it cannot parse gives the stored value.
                         Dim TextMt As String() = Fx.@MT.Split("/")
                         If TextMt.Count = 2 Then
                             Dim TextNum As String() = TextMt(0).Trim.Split("*")
 
                             Dim result As Double = 1
                             For Each Str As String In TextNum
+                                If Not Double.TryParse(Str, Nothing) Then Return SmetaRUBMATRes
                                 result = result * CDbl(Str)
                             Next
 

@@ -11,6 +11,20 @@ Public Class CSmetaTests
         Return Encoding.GetEncoding(1251).GetString(stream.ToArray())
     End Function
 
+    ''' <summary>The sample as read, edited, and given to CSmeta as a stream under the same name.</summary>
+    Private Shared Function Edited(name As String, edit As Action(Of XDocument)) As CSmeta
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+        Dim doc = XDocument.Load(Path.Combine(Samples, name))
+        edit(doc)
+        Dim ms As New MemoryStream()
+        doc.Save(ms)
+        Return New CSmeta(New MemoryStream(ms.ToArray()), name)
+    End Function
+
+    Private Shared Function Docs(files As Dictionary(Of String, MemoryStream)) As List(Of XDocument)
+        Return files.Where(Function(f) f.Key <> "Отчет.txt").Select(Function(f) XDocument.Parse(Text(f.Value))).ToList()
+    End Function
+
     <Fact>
     Public Sub GrandSmetaXmlIsClassified()
         Dim smt = Load("grand.xml")
@@ -117,5 +131,29 @@ Public Class CSmetaTests
         Assert.Equal(0, smt.SaveAs(EType.eSmetaRUXMLRes, dir))
         Assert.True(File.Exists(Path.Combine(dir, "grand.xml(ресурсная).xml")))
         Assert.NotEqual(0, Load("grand.xml").SaveAs(EType.eSmetaRUXML, Path.Combine(dir, "no", "such")))
+    End Sub
+
+    <Theory>
+    <InlineData("6/3*2", "4")>
+    <InlineData("2*(1-3)", "-4")>
+    Public Sub QuantityFormulaIsKeptWhenItGivesTheResult(formula As String, result As String)
+        Dim smt = Edited("grand.xml", Sub(d)
+                                          Dim p = d.Descendants("Position").Last()
+                                          p.SetAttributeValue("Quantity", formula)
+                                          p.Element("Quantity").SetAttributeValue("Result", result)
+                                      End Sub)
+        Dim doc = Docs(smt.SaveAs("eSmetaRUXML")).Single()
+        Dim pos = doc.Descendants("Position").Where(Function(x) x.@NAME = "Планировка").Single()
+        Assert.Equal(formula, pos.Element("Obj_Position_Params").Element("SKOLL").Value)
+    End Sub
+
+    <Fact>
+    Public Sub BothVariantsBuildAsEachAlone()
+        Dim vars = Sub(d As XDocument) d.Root.Add(<Variables><Variable Identifier="k" Caption="К" Value="2"/></Variables>)
+        Dim both = Docs(Edited("grand.xml", vars).SaveAs("eSmetaRUXMLAll"))
+        Dim alone = Docs(Edited("grand.xml", vars).SaveAs("eSmetaRUXMLRes")).Single()
+        Dim formulas = Function(d As XDocument) d.Descendants("UserItog").Select(Function(u) u.Element("FORMULA").Value).ToArray()
+        Assert.Equal(1, both(1).Descendants("LVars").Elements().Count())
+        Assert.Equal(formulas(alone), formulas(both(1)))
     End Sub
 End Class

@@ -3,8 +3,8 @@
  * it, listed with details read through CSmeta, converted one by one into a chosen EType format
  * under a Result subfolder, or removed all at once. When enough command-line arguments are given,
  * a single file is converted directly instead, and the SaveAs result becomes the process exit
- * code. Main calls itself again after each action instead of looping, so every choice nests one
- * more call, and the program ends only through Environment.Exit. Files whose conversion fails are
+ * code. Main loops over the menu after each action, and the program ends only through
+ * Environment.Exit. Files whose conversion fails are
  * moved into an Errors subfolder so later runs skip them.
  */
 using System;
@@ -37,6 +37,8 @@ namespace ConvertGS
             }
             #endregion
 
+            while (true)
+            {
             Console.Title = "Сметный конвертер";
             Console.Clear();
             Console.WriteLine($" Версия ToSmeta: {Module1.GetVersion()}");
@@ -62,10 +64,9 @@ namespace ConvertGS
             {
                 case '1':
                     Console.WriteLine(FileIn());
-                    // Calling Main right away redraws the header and file table, so a newly loaded
-                    // file shows at once without the key pause that the other actions get.
-                    Main();
-                    break;
+                    // Going round the loop right away redraws the header and file table, so a newly
+                    // loaded file shows at once without the key pause that the other actions get.
+                    continue;
                 case '2':
                     Console.Clear();
                     Console.WriteLine(ToFormat(EType.eSmetaRUXML));
@@ -106,9 +107,7 @@ namespace ConvertGS
             };
 
             Console.ReadKey();
-            // Redrawing by recursion instead of a loop means the call stack grows by one frame per
-            // action for the life of the session.
-            Main();
+            }
         }
 
         /// <summary>
@@ -157,9 +156,10 @@ namespace ConvertGS
 
                     try
                     {
-                        // If the move throws for any reason, the file stays in place and the
-                        // message reports it as busy, so it will be tried again on the next run.
-                        FIn.MoveTo(Path.Combine(R2.FullName, FIn.Name));
+                        // A file of the same name left in Errors by an earlier run is replaced. If
+                        // the move throws, the file stays in place and the message reports it as
+                        // busy, so it will be tried again on the next run.
+                        FIn.MoveTo(Path.Combine(R2.FullName, FIn.Name), true);
 
                         Console.WriteLine($"Файл '{FIn.Name}' перемещен в Errors!");
                     }
@@ -201,8 +201,8 @@ namespace ConvertGS
         }
 
         /// <summary>
-        /// Builds the text table shown under the header; if any step throws, the partly built table
-        /// is dropped and only the not-found message is returned.
+        /// Builds the text table shown under the header; a file whose details cannot be read is left
+        /// out, and if any other step throws, only the not-found message is returned.
         /// </summary>
         private static string FileInfo()
         {
@@ -225,6 +225,8 @@ namespace ConvertGS
 
                 foreach (FileInfo FIn in W.GetFiles())
                 {
+                    try
+                    {
                     // A CSmeta is built for every file, including the two names filtered out just
                     // below, before the filter runs.
                     var smt = new CSmeta(FIn.FullName);
@@ -233,6 +235,10 @@ namespace ConvertGS
                     if (FIn.Name != "Data.xml" && FIn.Name != "Properties.txt")
                     {
                         Text += $"* {ShortFilenName(smt.FileName, 64)} * {ValueByWidth(smt.FileSize.ToString(), 9, true)} * {ValueByWidth(smt.FileType.ToString(), 10)} * {ValueByWidth(smt.PosCount.ToString(), 7, true)} * {ValueByWidth(smt.Supported.ToString(), 6)} *" + "\r\n";
+                    }
+                    }
+                    catch
+                    {
                     }
                 }
 
@@ -286,13 +292,14 @@ namespace ConvertGS
         {
             try
             {
-                // Removes the whole Test folder recursively, Result and Errors included; errors
-                // are swallowed and the success message is returned either way, and later actions
-                // recreate the folder.
+                // Removes the whole Test folder recursively, Result and Errors included; a failure
+                // returns its message instead of the success message, and later actions recreate
+                // the folder.
                 Directory.Delete(WorkPath, true);
             }
-            catch
+            catch (Exception ex)
             {
+                return ex.Message;
             }
             return "Файлы удалены!";
         }
@@ -309,8 +316,8 @@ namespace ConvertGS
 #pragma warning restore CS8622 // Допустимость значений NULL для ссылочных типов в параметре не соответствует целевому объекту делегирования (возможно, из-за атрибутов допустимости значений NULL).
 
             // An unrecognised switch matches none of the branches, so nothing is saved and the
-            // process exits with this initial 0.
-            int result = 0;
+            // process exits with this initial 1, as SaveAs does when there is nothing to write.
+            int result = 1;
             if (args.Length == 3)
             {
                 result = smt.SaveAs(EType.eSmetaRUXML, args[2]);
