@@ -156,4 +156,95 @@ Public Class CSmetaTests
         Assert.Equal(1, both(1).Descendants("LVars").Elements().Count())
         Assert.Equal(formulas(alone), formulas(both(1)))
     End Sub
+
+    <Fact>
+    Public Sub NestedResourcesAreExportedUnlessDeleted()
+        Dim smt = Edited("grand.xml", Sub(d)
+                                          Dim m = d.Descendants("Mat").First()
+                                          m.Add(<Replaced Code="101-0002" Caption="Песок" Units="м3" Quantity="3" Attribs="Deleted"/>)
+                                          m.Add(<Replaced Code="101-0003" Caption="Щебень" Units="м3" Quantity="4"><Replaced Code="101-0004" Caption="Гравий" Units="м3" Quantity="5"/></Replaced>)
+                                      End Sub)
+        Dim pos = Docs(smt.SaveAs("eSmetaRUXML")).Single().Descendants("Position").First()
+        Dim names = pos.Element("Resources").Element("SmetaResources").Elements().Select(Function(r) r.@NAME).Skip(2).ToArray()
+        Assert.Equal({"Гравий", "Щебень", "Вода"}, names)
+    End Sub
+
+    <Fact>
+    Public Sub TransportRowsCarryTheirOwnQuantityAndTotal()
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Dim edit = Sub(d As XDocument)
+                       d.Descendants("Mat").First().Add(<Transportation><Item Code="ФССЦпг-03-21-01-010" Caption="Перевозка М" Units="т" Quantity="1" PriceCurr="12.5"/></Transportation>)
+                       Dim p = d.Descendants("Position").Last()
+                       p.SetAttributeValue("Mass", "2.5")
+                       p.Add(<Transportation><Item Code="ФССЦпг-03-21-01-010" Caption="Перевозка П" Units="т" Quantity="1"/></Transportation>)
+                   End Sub
+        Dim row = Function(type As String, name As String) Docs(Edited("grand.xml", edit).SaveAs(type)).Single().Descendants("Position").Where(Function(p) p.@NAME = name).Single()
+        ' position mass 2.5 t times quantity 1 / 1000
+        Assert.Equal("0.0025", row("eSmetaRUXML", "Перевозка П").@KOLL)
+        Assert.Equal("12.5", row("eSmetaRUXMLRes", "Перевозка М").Descendants("ITOGO").First().Value)
+    End Sub
+
+    <Fact>
+    Public Sub MtsnModeTotalsHoldPlainValues()
+        Dim smt = Edited("grand.xml", Sub(d) d.Root.Element("Parameters").SetAttributeValue("Options", "MtsnMode"))
+        Dim doc = Docs(smt.SaveAs("eSmetaRUXML")).Single()
+        Assert.NotEmpty(doc.Descendants("ATYPE"))
+        Assert.DoesNotContain(doc.Descendants().Where(Function(e) e.Name = "ATYPE" OrElse e.Name = "ITOG"), Function(e) e.Value.StartsWith(vbLf))
+    End Sub
+
+    <Fact>
+    Public Sub GrandSmetaChaptersAndPositionsGetTheirOwnSysIDs()
+        Dim smt = Edited("smetaru.xml", Sub(d)
+                                            For Each name In {"ObjStructElemR", "StructElemR"}
+                                                Dim r = New XElement(d.Descendants(name).First())
+                                                r.SetAttributeValue("ID", "2")
+                                                d.Descendants(name).First().AddAfterSelf(r)
+                                            Next
+                                        End Sub)
+        Dim doc = Docs(smt.SaveAs("eGrandXML")).Single()
+        For Each name In {"Chapter", "Position"}
+            Dim ids = doc.Descendants(name).Select(Function(c) c.@SysID).ToList()
+            Assert.Equal(ids.Count, ids.Distinct().Count())
+        Next
+        Assert.Equal(4, doc.Descendants("Position").Count())
+    End Sub
+
+    <Fact>
+    Public Sub EstimatesOfTheSameNameAreNumbered()
+        Dim smt = Edited("smetaru.xml", Sub(d)
+                                            For Each name In {"ObjStructElemLS", "StructElemLS"}
+                                                Dim ls = New XElement(d.Descendants(name).First())
+                                                ls.SetAttributeValue("ID", "2")
+                                                d.Descendants(name).First().AddAfterSelf(ls)
+                                            Next
+                                        End Sub)
+        Assert.Equal({"ЛС-1 Склад-.xml", "ЛС-1 Склад-_1.xml"}, smt.SaveAs("eGrandXML").Keys.Where(Function(k) k <> "Отчет.txt").ToArray())
+    End Sub
+
+    ''' <summary>Corrections and a labour grade that GrandSmeta reads from the Smeta.RU position.</summary>
+    <Theory>
+    <InlineData("KE", "1.1234")>
+    <InlineData("KC", "1.1234")>
+    <InlineData("KB", "1.1234")>
+    <InlineData("KJ", "301-77-322*1.15")>
+    <InlineData("KJ", "(301-102-1501.1)*1.15")>
+    <InlineData("KK", "301-77-322*1.15")>
+    <InlineData("TAB", "ОТ")>
+    Public Sub SmetaRUPositionDetailsConvert(field As String, value As String)
+        Dim smt = Edited("smetaru.xml", Sub(d)
+                                            Dim p = d.Descendants("Position").First()
+                                            If field = "TAB" Then
+                                                d.Descendants("INDEX_SPOSOBRASCH_OBJ").Single().Value = "131083"
+                                                p.Descendants("SmetaResource").First().SetAttributeValue("TAB", value)
+                                            Else
+                                                p.Element("Position_Corrections").Element(field).Value = value
+                                                Dim cost = p.Descendants("CostLevel_Pos").First()
+                                                cost.Element("EJ").Value = "110"
+                                                cost.Element("EK").Value = "60"
+                                            End If
+                                        End Sub)
+        Dim files = smt.SaveAs("eGrandXML")
+        Assert.Equal(2, Docs(files).Single().Descendants("Position").Count())
+        Assert.DoesNotContain("знака", New StreamReader(files("Отчет.txt")).ReadToEnd())
+    End Sub
 End Class
