@@ -46,10 +46,10 @@ Partial Public Class CSmeta
         NrspFile = NrspFile.Replace("NR_2001", "ER_2001")
         Dim Value = Vids_Rab.Descendants("List").Descendants("Item").Where(Function(x) x.Attribute("Value").Value = Isn_Var).FirstOrDefault()
         ' Each step climbs two levels, from an Item through its List to the enclosing Item, until
-        ' an item marked Base is reached; if Value becomes Nothing, the rest of the update is
-        ' skipped.
-        While Value IsNot Nothing AndAlso Not Value.Attribute("Options").Value.Contains("Base")
-            Value = Value.Parent.Parent
+        ' an item marked Base is reached; if it climbs past the top without one, Value becomes
+        ' Nothing and the rest of the update is skipped.
+        While Value IsNot Nothing AndAlso Not If(Value.@Options, "").Contains("Base")
+            Value = Value.Parent?.Parent
         End While
         If Value IsNot Nothing Then
 
@@ -93,8 +93,8 @@ Partial Public Class CSmeta
         Dim Value = Vids_Rab.Descendants("List").Descendants("Item").Where(Function(x) x.Attribute("Value").Value = Isn_Var).FirstOrDefault()
         If Value IsNot Nothing Then
             ' Same climb as in UpdateER, to the nearest item marked Base.
-            While Value IsNot Nothing AndAlso Not Value.Attribute("Options").Value.Contains("Base")
-                Value = Value.Parent.Parent
+            While Value IsNot Nothing AndAlso Not If(Value.@Options, "").Contains("Base")
+                Value = Value.Parent?.Parent
             End While
         End If
 

@@ -3,6 +3,10 @@ Imports ToSmeta
 Public Class CSmetaTests
     Private Shared ReadOnly Samples As String = Path.Combine(AppContext.BaseDirectory, "samples")
 
+    Shared Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Private Shared Function Load(name As String) As CSmeta
         Return New CSmeta(Path.Combine(Samples, name))
     End Function
@@ -13,7 +17,6 @@ Public Class CSmetaTests
 
     ''' <summary>The sample as read, edited, and given to CSmeta as a stream under the same name.</summary>
     Private Shared Function Edited(name As String, edit As Action(Of XDocument)) As CSmeta
-        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Dim doc = XDocument.Load(Path.Combine(Samples, name))
         edit(doc)
         Dim ms As New MemoryStream()
@@ -246,5 +249,26 @@ Public Class CSmetaTests
         Dim files = smt.SaveAs("eGrandXML")
         Assert.Equal(2, Docs(files).Single().Descendants("Position").Count())
         Assert.DoesNotContain("знака", New StreamReader(files("Отчет.txt")).ReadToEnd())
+    End Sub
+
+    <Theory>
+    <InlineData("11", "10")>
+    <InlineData("99", "старый")>
+    <InlineData("10", "старый")>
+    Public Sub UpdateDocPropertiesCopiesTheBaseWorkType(isnVar As String, regionalName As String)
+        Dim xml = "<?xml version='1.0' encoding='windows-1251'?><Document Generator='GrandSmeta' DocumentType='{2B0470FD-477C-4359-9F34-EEBE36B7D340}'>" &
+            "<Properties><Item Name='GenerateResObj'><Item Name='RegionalName' Value='старый'/></Item></Properties><Parameters><Param Type='Виды работ 2001г' NrspFile='NR_2001.xml'><List>" &
+            $"<Item Value='10' Options='{If(isnVar = "10", "", "Base")}'><List><Item Value='11' Options=''/></List></Item></List></Param></Parameters><Chapters/></Document>"
+        Dim smt = New CSmeta(New MemoryStream(Encoding.GetEncoding(1251).GetBytes(xml)), "dp.xml") With {.Isn_Var = isnVar}
+        smt.UpdateDocProperties()
+        Dim doc = XDocument.Parse(Text(smt.SaveAs("eGrandXML").First(Function(f) f.Key <> "Отчет.txt").Value))
+        Assert.Equal(regionalName, doc.Descendants("Item").Where(Function(i) i.@Name = "RegionalName").Single().@Value)
+    End Sub
+
+    <Fact>
+    Public Sub ResourceWithoutIdentifierKeepsLaterPositions()
+        Dim smt = Edited("grand.xml", Sub(d) d.Descendants("Resources").First().Add(<Mat Code="101-0005" Caption="Смесь" Units="т" Quantity="1"><Tzr/></Mat>))
+        Dim doc = Docs(smt.SaveAs("eSmetaRUXML")).Single()
+        Assert.Equal({"Разработка грунта", "Планировка"}, doc.Descendants("Position").Where(Function(p) p.@ATYPE = "17").Select(Function(p) p.@NAME).ToArray())
     End Sub
 End Class
