@@ -271,4 +271,14 @@ Public Class CSmetaTests
         Dim doc = Docs(smt.SaveAs("eSmetaRUXML")).Single()
         Assert.Equal({"Разработка грунта", "Планировка"}, doc.Descendants("Position").Where(Function(p) p.@ATYPE = "17").Select(Function(p) p.@NAME).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub WorkTypeOverheadCorrectionFollowsTheOverheadSwitch()
+        Dim smt = Edited("grand.xml", Sub(d)
+                                          d.Descendants("CommonPK").Single().SetAttributeValue("ActiveItems", "")
+                                          d.Descendants("Vid_Rab").Single().SetAttributeValue("NKR", "1.1")
+                                      End Sub)
+        Dim pos = Docs(smt.SaveAs("eSmetaRUXMLRes")).Single().Descendants("Position").First()
+        Assert.StartsWith("*1,1", pos.Element("Position_Corrections").Element("KJ").Value)
+    End Sub
 End Class
