@@ -24,6 +24,15 @@ Public Class CSmetaTests
         Return New CSmeta(New MemoryStream(ms.ToArray()), name)
     End Function
 
+    ''' <summary>Adds a copy with ID 2 after the first element of each name: a second section or estimate.</summary>
+    Private Shared Sub CopyWithNewId(d As XDocument, ParamArray names As String())
+        For Each name In names
+            Dim copy = New XElement(d.Descendants(name).First())
+            copy.SetAttributeValue("ID", "2")
+            d.Descendants(name).First().AddAfterSelf(copy)
+        Next
+    End Sub
+
     Private Shared Function Docs(files As Dictionary(Of String, MemoryStream)) As List(Of XDocument)
         Return files.Where(Function(f) f.Key <> "Отчет.txt").Select(Function(f) XDocument.Parse(Text(f.Value))).ToList()
     End Function
@@ -197,13 +206,7 @@ Public Class CSmetaTests
 
     <Fact>
     Public Sub GrandSmetaChaptersAndPositionsGetTheirOwnSysIDs()
-        Dim smt = Edited("smetaru.xml", Sub(d)
-                                            For Each name In {"ObjStructElemR", "StructElemR"}
-                                                Dim r = New XElement(d.Descendants(name).First())
-                                                r.SetAttributeValue("ID", "2")
-                                                d.Descendants(name).First().AddAfterSelf(r)
-                                            Next
-                                        End Sub)
+        Dim smt = Edited("smetaru.xml", Sub(d) CopyWithNewId(d, "ObjStructElemR", "StructElemR"))
         Dim doc = Docs(smt.SaveAs("eGrandXML")).Single()
         For Each name In {"Chapter", "Position"}
             Dim ids = doc.Descendants(name).Select(Function(c) c.@SysID).ToList()
@@ -214,13 +217,7 @@ Public Class CSmetaTests
 
     <Fact>
     Public Sub EstimatesOfTheSameNameAreNumbered()
-        Dim smt = Edited("smetaru.xml", Sub(d)
-                                            For Each name In {"ObjStructElemLS", "StructElemLS"}
-                                                Dim ls = New XElement(d.Descendants(name).First())
-                                                ls.SetAttributeValue("ID", "2")
-                                                d.Descendants(name).First().AddAfterSelf(ls)
-                                            Next
-                                        End Sub)
+        Dim smt = Edited("smetaru.xml", Sub(d) CopyWithNewId(d, "ObjStructElemLS", "StructElemLS"))
         Assert.Equal({"ЛС-1 Склад-.xml", "ЛС-1 Склад-_1.xml"}, smt.SaveAs("eGrandXML").Keys.Where(Function(k) k <> "Отчет.txt").ToArray())
     End Sub
 
