@@ -1,12 +1,13 @@
 ' Serves as the base for the converted elements: it holds the wrapped source XElement, reads
-' values from it, evaluates arithmetic formulas and keeps one error log shared by every instance.
+' values from it, evaluates arithmetic formulas and keeps one error log shared by every instance,
+' which each new GSmeta clears.
 ' Subclasses declare their own AsGrandXML, which hides this one rather than overriding it, so a
 ' call through a GElement reference returns Nothing.
 Option Compare Text
 
 Public Class GElement
     Public XObject As XElement
-    Private Shared strLog As String
+    Protected Shared strLog As String
 
 
     Sub New(Obj As XElement)

@@ -32,6 +32,8 @@ Public Class GSmeta
     ''' </summary>
     Sub New(Doc As XDocument)
         MyBase.New(Doc.Elements("Document").Single)
+        ' The log is shared by all elements, so the previous file's messages are dropped.
+        strLog = Nothing
         ' Stored in GrandSmeta as soon as construction finishes, before any conversion runs.
         GrandSmeta = Me
     End Sub

@@ -248,6 +248,13 @@ Public Class CSmetaTests
         Assert.DoesNotContain("знака", New StreamReader(files("Отчет.txt")).ReadToEnd())
     End Sub
 
+    ''' <summary>Files converted one after another: the report of each holds only its own warnings.</summary>
+    <Fact>
+    Public Sub NextReportKeepsNoWarningOfTheFileBefore()
+        Dim reports = {"1.12345", "1.1234"}.Select(Function(v) New StreamReader(Edited("smetaru.xml", Sub(d) d.Descendants("Position_Corrections").First().Element("KB").Value = v).SaveAs("eGrandXML")("Отчет.txt")).ReadToEnd().Contains("знака")).ToArray()
+        Assert.Equal({True, False}, reports)
+    End Sub
+
     <Theory>
     <InlineData("11", "10")>
     <InlineData("99", "старый")>
