@@ -29,10 +29,10 @@ Partial Class CPosition
                     ' Matching is case-insensitive under Option Compare Text; First throws
                     ' InvalidOperationException when no entry matches, and IsUsed marks the
                     ' matched entry in the shared list.
-                    Dim ff = Smeta.Indetifers.Where(Function(f)
+                    Dim ff = Smeta.Identifiers.Where(Function(f)
                                                         Return XObject.@Identifier = f.Name
                                                     End Function)
-                    PosId = ff.First.Indetifier
+                    PosId = ff.First.Identifier
                     ff.First.IsUsed = True
                 End If
 
@@ -84,10 +84,10 @@ Partial Class CPosition
             If Type = TypePosition.ePosition Then
 
                 If XObject.@Identifier IsNot Nothing Then
-                    Dim ff = Smeta.Indetifers.Where(Function(f)
+                    Dim ff = Smeta.Identifiers.Where(Function(f)
                                                         Return XObject.@Identifier = f.Name
                                                     End Function)
-                    PosId = ff.First.Indetifier
+                    PosId = ff.First.Identifier
                     ff.First.IsUsed = True
                 End If
 

@@ -424,7 +424,7 @@ Partial Friend Class CPosition
             Dim sum As Double = 0
             Try
                 For Each resource In Resources.Where(Function(F) F.Type = CResource.TypeRes.eTZ).Select(Function(F) F)
-                    sum += resource.Quantity * resource.SmetaRUСurOZP.Replace(".", ",") * AuxMat / 100 / AuxMat
+                    sum += resource.Quantity * resource.SmetaRUCurOZP.Replace(".", ",") * AuxMat / 100 / AuxMat
                 Next
 
                 Return CStr(sum).Replace(",", ".")

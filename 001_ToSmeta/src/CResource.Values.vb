@@ -433,7 +433,7 @@ Partial Friend Class CResource
         End Get
     End Property
 
-    Public ReadOnly Property SmetaRUСurOZP As String
+    Public ReadOnly Property SmetaRUCurOZP As String
         Get
             Try
                 If Type = TypeRes.eTZ Then

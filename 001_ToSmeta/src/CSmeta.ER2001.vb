@@ -153,7 +153,7 @@ Partial Public Class CSmeta
             AddZatrGL.Add(e)
         Next
     End Sub
-    Private Function IsSecondaryResourse() As Boolean
+    Private Function IsSecondaryResource() As Boolean
         Dim xx = XSmeta.Root.Descendants("Parameters").FirstOrDefault().Decendant("Param", "Type", "Вторичные ресурсы").FirstOrDefault()
         ' A missing "Вторичные ресурсы" parameter counts as included; otherwise Include must equal
         ' True, compared without case.

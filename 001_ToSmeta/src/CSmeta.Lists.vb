@@ -196,9 +196,9 @@ Partial Public Class CSmeta
     ''' Holds Nothing until GetIdfs has run, and callers receive the list itself, so their changes
     ''' affect it.
     ''' </summary>
-    Friend ReadOnly Property Indetifers As List(Of CIdentifer)
+    Friend ReadOnly Property Identifiers As List(Of CIdentifer)
         Get
-            Return IdetiferList
+            Return IdentifierList
         End Get
     End Property
 
@@ -209,7 +209,7 @@ Partial Public Class CSmeta
     ''' scan quietly and keeps the entries added so far.
     ''' </summary>
     Private Sub GetIdfs()
-        IdetiferList = New List(Of CIdentifer)
+        IdentifierList = New List(Of CIdentifer)
         Try
             For Each Position As XElement In From VR As XElement In XSmeta.Elements("Document").Elements("Chapters").Elements("Chapter").Elements("Position") Where VR.Attribute("Identifier") IsNot Nothing
                 Dim VID As String = GetId()
@@ -217,7 +217,7 @@ Partial Public Class CSmeta
                 ' Identifiers are upper-cased so they match the upper-cased text that
                 ' SmetaRUFormula splits.
                 Dim Posid As New CIdentifer With {.GDFormula = Position.@Identifier.ToUpper, .GDValue = Position.@Quantity}
-                IdetiferList.Add(Posid)
+                IdentifierList.Add(Posid)
 
                 ' A resource qualifies if it has an Identifier and at least one of the six listed
                 ' child elements; its entry is named by joining identifiers, for example position
@@ -236,7 +236,7 @@ Partial Public Class CSmeta
                     ' A resource without Quantity gets "0"; decimal commas become dots.
                     If Resource.@Quantity IsNot Nothing Then KOEF = Resource.@Quantity.Replace(",", ".")
 
-                    IdetiferList.Add(New CIdentifer With {.GDFormula = $"{Position.@Identifier.ToUpper}.{Resource.@Identifier.ToUpper}", .Koefs = {KOEF, ISVA}, .Parent = Posid, .ResType = Resource.Name.LocalName})
+                    IdentifierList.Add(New CIdentifer With {.GDFormula = $"{Position.@Identifier.ToUpper}.{Resource.@Identifier.ToUpper}", .Koefs = {KOEF, ISVA}, .Parent = Posid, .ResType = Resource.Name.LocalName})
                 Next
             Next
         Catch

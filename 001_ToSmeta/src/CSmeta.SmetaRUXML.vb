@@ -2,7 +2,7 @@
 ' GetXMLTempl with Itogs, and one from GetXMLTempl with the Res suffix, which also uses ItogsRes
 ' and stamps the object name. Each build writes precision and overhead settings, then appends
 ' variables and chapters, then writes user totals twice, first to the structure-level Itogs and
-' then to the object-level Itogs. GetIdfs and GetVars run before VariableList and IdetiferList are
+' then to the object-level Itogs. GetIdfs and GetVars run before VariableList and IdentifierList are
 ' read, and SRUFormulaReplace must be filled before GetStandartItogs copies it. Option Compare
 ' Text makes the string comparisons below case-insensitive.
 Option Compare Text
@@ -84,7 +84,7 @@ Partial Public Class CSmeta
             ' Variables and identifiers are pooled before sorting, so their final order follows
             ' ISRUReplace's comparison, not insertion order.
             SRUFormulaReplace.AddRange(VariableList)
-            SRUFormulaReplace.AddRange(IdetiferList)
+            SRUFormulaReplace.AddRange(IdentifierList)
             SRUFormulaReplace.Sort()
 
             For Each var In VariableList
@@ -170,7 +170,7 @@ Partial Public Class CSmeta
             GetIdfs()
             GetVars()
             SRUFormulaReplace.AddRange(VariableList)
-            SRUFormulaReplace.AddRange(IdetiferList)
+            SRUFormulaReplace.AddRange(IdentifierList)
             SRUFormulaReplace.Sort()
 
             For Each var In VariableList

@@ -36,7 +36,7 @@ Partial Public Class CSmeta
     ''' </summary>
     Private _AsCmd As Boolean=False
     Private strLog As String = ""
-    Private IdetiferList As New List(Of CIdentifer)()
+    Private IdentifierList As New List(Of CIdentifer)()
     Private ReadOnly VariableList As New List(Of CVariable)()
     Private ReadOnly LimitList As New List(Of ISRUReplace)()
 
@@ -155,12 +155,12 @@ Partial Public Class CSmeta
             Else
                 Array.Copy(MStream.ToArray(), Data, MStream.Length)
             End If
-            Dim bRR As Boolean = New Byte(3) {&H50, &H4B, &H3, &H4}.SequenceEqual(Data.Take(4))
+            Dim ZipSign As Boolean = New Byte(3) {&H50, &H4B, &H3, &H4}.SequenceEqual(Data.Take(4))
             ' With the four-byte signature and a .gsfx extension, the stream is opened as a zip
             ' archive. The first entry whose name ends with Data.xml (any case) is decoded as code
             ' page 1251 and parsed; if no entry matches, the empty text fails to parse and the
             ' result is eUnknown.
-            If bRR And Ext = ".gsfx" Then
+            If ZipSign And Ext = ".gsfx" Then
                 Dim Doc As XDocument
                 Using Str As New MemoryStream()
                     ' The archive is created without leaveOpen, so disposing it also closes
@@ -188,12 +188,12 @@ Partial Public Class CSmeta
                 Return EType.eGrandGSFXOther
             End If
 
-            Dim bRR1 As Boolean = New Byte(4) {&H3C, &H3F, &H78, &H6D, &H6C}.SequenceEqual(Data.Take(5))
+            Dim XmlSign As Boolean = New Byte(4) {&H3C, &H3F, &H78, &H6D, &H6C}.SequenceEqual(Data.Take(5))
             ' XML files are classified by their Document root's Generator attribute, and a
             ' SWaapExchange root instead gives eWizardXML. A Document without Generator makes
             ' Contains throw and so yields eUnknown, and XML with neither root falls through the
             ' remaining checks to eUnknown.
-            If bRR1 And Ext = ".xml" Then
+            If XmlSign And Ext = ".xml" Then
                 Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
                 Dim Doc As XDocument = XDocument.Parse(Encoding.GetEncoding(1251).GetString(MStream.ToArray()))
                 Dim Doc2 As XElement = Doc.<Document>.SingleOrDefault()
@@ -228,32 +228,32 @@ Partial Public Class CSmeta
                     If Doc.<SWaapExchange>.SingleOrDefault() IsNot Nothing Then Return EType.eWizardXML
                 End If
             End If
-            Dim bRR2 As Boolean = New Byte(4) {&H50, &H4B, &H3, &H4, &H14}.SequenceEqual(Data.Take(5))
-            If bRR2 And Ext = ".xlsx" Then Return EType.eExcelXLSX
-            Dim bRR3 As Boolean = New Byte(5) {&H7B, &H5C, &H72, &H74, &H66, &H31}.SequenceEqual(Data.Take(6))
-            If bRR3 And Ext = ".rtf" Then Return EType.eRTF
+            Dim XlsxSign As Boolean = New Byte(4) {&H50, &H4B, &H3, &H4, &H14}.SequenceEqual(Data.Take(5))
+            If XlsxSign And Ext = ".xlsx" Then Return EType.eExcelXLSX
+            Dim RtfSign As Boolean = New Byte(5) {&H7B, &H5C, &H72, &H74, &H66, &H31}.SequenceEqual(Data.Take(6))
+            If RtfSign And Ext = ".rtf" Then Return EType.eRTF
             ' Same four-byte test as at the start, now paired with .zip. A .gsfx file never
             ' reaches here because that branch always returns.
-            bRR = New Byte(3) {&H50, &H4B, &H3, &H4}.SequenceEqual(Data.Take(4))
-            If bRR And Ext = ".zip" Then Return EType.eZIP
-            Dim bRR4 As Boolean = New Byte(3) {&H52, &H61, &H72, &H21}.SequenceEqual(Data.Take(4))
-            If bRR4 And Ext = ".rar" Then Return EType.eRAR
-            Dim bRR5 As Boolean = New Byte(3) {&H25, &H50, &H44, &H46}.SequenceEqual(Data.Take(4))
-            If bRR5 And Ext = ".pdf" Then Return EType.ePDF
-            Dim bRR6 As Boolean = New Byte(10) {&H47, &H44, &H30, &H30, &H0, &H0, &H0, &H0, &H0, &H47, &H53}.SequenceEqual(Data.Take(11))
-            If bRR6 And Ext = ".gsf" Then Return EType.eGrandGSF
-            Dim bRR7 As Boolean = New Byte(7) {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.SequenceEqual(Data.Take(8))
-            If bRR7 And Ext = ".xls" Then Return EType.eExcelXLS
-            Dim bRR8 As Boolean = New Byte(11) {&H31, &H23, &H80, &H90, &H8F, &H91, &H20, &H31, &H2E, &H31, &H30, &H23}.SequenceEqual(Data.Take(12))
-            If bRR8 And Ext = ".arp" Then Return EType.eArpsARP
+            ZipSign = New Byte(3) {&H50, &H4B, &H3, &H4}.SequenceEqual(Data.Take(4))
+            If ZipSign And Ext = ".zip" Then Return EType.eZIP
+            Dim RarSign As Boolean = New Byte(3) {&H52, &H61, &H72, &H21}.SequenceEqual(Data.Take(4))
+            If RarSign And Ext = ".rar" Then Return EType.eRAR
+            Dim PdfSign As Boolean = New Byte(3) {&H25, &H50, &H44, &H46}.SequenceEqual(Data.Take(4))
+            If PdfSign And Ext = ".pdf" Then Return EType.ePDF
+            Dim GsfSign As Boolean = New Byte(10) {&H47, &H44, &H30, &H30, &H0, &H0, &H0, &H0, &H0, &H47, &H53}.SequenceEqual(Data.Take(11))
+            If GsfSign And Ext = ".gsf" Then Return EType.eGrandGSF
+            Dim XlsSign As Boolean = New Byte(7) {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.SequenceEqual(Data.Take(8))
+            If XlsSign And Ext = ".xls" Then Return EType.eExcelXLS
+            Dim ArpSign As Boolean = New Byte(11) {&H31, &H23, &H80, &H90, &H8F, &H91, &H20, &H31, &H2E, &H31, &H30, &H23}.SequenceEqual(Data.Take(12))
+            If ArpSign And Ext = ".arp" Then Return EType.eArpsARP
             ' The .sob and .sobx signatures are identical, as are those for .xls and .smw, so only
             ' the extension separates each pair.
-            Dim bRR9 As Boolean = New Byte(6) {&HCF, &H64, &H95, &H30, &H21, &HAC, &HDF}.SequenceEqual(Data.Take(7))
-            If bRR9 And Ext = ".sob" Then Return EType.eSmetaRUSOB
-            Dim bRR10 As Boolean = New Byte(6) {&HCF, &H64, &H95, &H30, &H21, &HAC, &HDF}.SequenceEqual(Data.Take(7))
-            If bRR10 And Ext = ".sobx" Then Return EType.eSmetaRUSOBX
-            Dim bRR11 As Boolean = New Byte(7) {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.SequenceEqual(Data.Take(8))
-            If bRR11 And Ext = ".smw" Then Return EType.eWizardSMW
+            Dim SobSign As Boolean = New Byte(6) {&HCF, &H64, &H95, &H30, &H21, &HAC, &HDF}.SequenceEqual(Data.Take(7))
+            If SobSign And Ext = ".sob" Then Return EType.eSmetaRUSOB
+            Dim SobxSign As Boolean = New Byte(6) {&HCF, &H64, &H95, &H30, &H21, &HAC, &HDF}.SequenceEqual(Data.Take(7))
+            If SobxSign And Ext = ".sobx" Then Return EType.eSmetaRUSOBX
+            Dim SmwSign As Boolean = New Byte(7) {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.SequenceEqual(Data.Take(8))
+            If SmwSign And Ext = ".smw" Then Return EType.eWizardSMW
         Catch ex As Exception
 
         End Try
@@ -312,21 +312,21 @@ Partial Public Class CSmeta
                         Dim CurName As String = Regex.Replace(FileName, "\.xml$", "")
                         If Not SaveName Then
                             If Not XSmetaSRU Is Nothing Then
-                                Dim UTifier = XSmetaSRU.Root.<Object>.Single()
-                                Dim Shifr = GetValue("Shifr", UTifier, "")
-                                Dim Nmae = GetValue("FullName", UTifier, "")
+                                Dim XObject = XSmetaSRU.Root.<Object>.Single()
+                                Dim Shifr = GetValue("Shifr", XObject, "")
+                                Dim Title = GetValue("FullName", XObject, "")
                                 ' Code and title are joined only when they differ: Shifr "02-01"
                                 ' and FullName "Roof" give "02-01 Roof". Equal values keep one
                                 ' copy, and both empty leave CurName unchanged.
-                                If Shifr <> Nmae Then Nmae = $"{Shifr} {Nmae}"
-                                If Nmae <> "" Then
-                                    Nmae = Nmae.Replace("""", "'")
+                                If Shifr <> Title Then Title = $"{Shifr} {Title}"
+                                If Title <> "" Then
+                                    Title = Title.Replace("""", "'")
                                     ' Quotes become apostrophes and the listed characters become
                                     ' underscores so the title can form a file name. The result is
                                     ' capped at 200 characters before the Description is added.
-                                    Nmae = Regex.Replace(Nmae, "[<>:\/|?*]", "_")
-                                    If Nmae.Length > 200 Then Nmae = Nmae.Substring(0, 200)
-                                    CurName = Nmae
+                                    Title = Regex.Replace(Title, "[<>:\/|?*]", "_")
+                                    If Title.Length > 200 Then Title = Title.Substring(0, 200)
+                                    CurName = Title
                                 End If
                             End If
 
@@ -412,8 +412,8 @@ Partial Public Class CSmeta
                     Loop 
                 End If
                 Using MStream As MemoryStream = Dict(Item)
-                    Using FSteam As New FileStream(fName, FileMode.Create)
-                        MStream.WriteTo(FSteam)
+                    Using FStream As New FileStream(fName, FileMode.Create)
+                        MStream.WriteTo(FStream)
                     End Using
                 End Using
             Next

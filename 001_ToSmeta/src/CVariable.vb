@@ -9,7 +9,7 @@ Public Class CVariable
     ''' Each instance gets its own GetId value, which is used both in the LVar ID and in the {L…}
     ''' token.
     ''' </summary>
-    Private Indetifier As String = GetId()
+    Private Identifier As String = GetId()
 
     Public Caption As String
     ''' <summary>
@@ -31,7 +31,7 @@ Public Class CVariable
     Public ReadOnly Property AsSmetaRULVar As XElement
         Get
             Dim Vr As New XElement("LVar")
-            Vr.Add(New XAttribute("ID", Indetifier))
+            Vr.Add(New XAttribute("ID", Identifier))
             Vr.Add(New XElement("NUMBER", Number))
             Vr.Add(New XElement("NAME", Variable))
             ' The formula is converted by Smeta.SmetaRUVFormula, while ITOG is always 0 and
@@ -46,7 +46,7 @@ Public Class CVariable
 
     Public ReadOnly Property SRUVariable As String
         Get
-            Return "{L" & Indetifier & "}"
+            Return "{L" & Identifier & "}"
         End Get
     End Property
 

@@ -42,7 +42,7 @@ End Class
 Class CIdentifer
     Implements ISRUReplace, IComparable
     Public GDFormula As String
-    Public Indetifier As String = GetId()
+    Public Identifier As String = GetId()
     Public IsUsed As Boolean
     Public Koefs As String()
     Public ResType As String
@@ -58,7 +58,7 @@ Class CIdentifer
 
             ' An identifier's own placeholder is used only when it has no parent; otherwise the
             ' parent's formula is extended.
-            Dim r = "{V" & Indetifier & "}"
+            Dim r = "{V" & Identifier & "}"
             If Not Parent Is Nothing Then
                 r = Parent.SRUFormula
             End If
