@@ -22,20 +22,17 @@ Friend Class CK
     ''' </summary>
     Public ReadOnly Property InPos As Boolean
         Get
-            Dim A = K.@Options.Contains("InPos")
-            Return A
+            Return K.@Options.Contains("InPos")
         End Get
     End Property
     Public ReadOnly Property Base As Boolean
         Get
-            Dim A = K.@Options.Contains("Base")
-            Return A
+            Return K.@Options.Contains("Base")
         End Get
     End Property
     Public ReadOnly Property Curr As Boolean
         Get
-            Dim A = K.@Options.Contains("Curr")
-            Return A
+            Return K.@Options.Contains("Curr")
         End Get
     End Property
     Public ReadOnly Property Id As String

@@ -29,11 +29,11 @@ Partial Class CPosition
                     ' Matching is case-insensitive under Option Compare Text; First throws
                     ' InvalidOperationException when no entry matches, and IsUsed marks the
                     ' matched entry in the shared list.
-                    Dim ff = Smeta.Identifiers.Where(Function(f)
+                    Dim Matched = Smeta.Identifiers.Where(Function(f)
                                                         Return XObject.@Identifier = f.Name
                                                     End Function)
-                    PosId = ff.First.Identifier
-                    ff.First.IsUsed = True
+                    PosId = Matched.First.Identifier
+                    Matched.First.IsUsed = True
                 End If
 
                 ' The element is added to retVal before it is filled; because it is the same
@@ -84,11 +84,11 @@ Partial Class CPosition
             If Type = TypePosition.ePosition Then
 
                 If XObject.@Identifier IsNot Nothing Then
-                    Dim ff = Smeta.Identifiers.Where(Function(f)
+                    Dim Matched = Smeta.Identifiers.Where(Function(f)
                                                         Return XObject.@Identifier = f.Name
                                                     End Function)
-                    PosId = ff.First.Identifier
-                    ff.First.IsUsed = True
+                    PosId = Matched.First.Identifier
+                    Matched.First.IsUsed = True
                 End If
 
 
@@ -257,8 +257,7 @@ Partial Class CPosition
     Public ReadOnly Property OnlyPosNk As Boolean
         Get
             Try
-                Dim fff = XObject.@Options.Contains("OnlyPosNk")
-                Return fff
+                Return XObject.@Options.Contains("OnlyPosNk")
 
             Catch ex As Exception
 
@@ -274,8 +273,7 @@ Partial Class CPosition
     Public ReadOnly Property AuxMat As String
         Get
             Try
-                Dim fgg = XObject.@AuxMat
-                Return fgg
+                Return XObject.@AuxMat
 
             Catch ex As Exception
 
@@ -316,8 +314,7 @@ Partial Class CPosition
     Public ReadOnly Property NoRegK As Boolean
         Get
             Try
-                Dim fgg = Not XObject.@Options.Contains("NoRegK")
-                Return fgg
+                Return Not XObject.@Options.Contains("NoRegK")
 
             Catch ex As Exception
 
@@ -332,8 +329,7 @@ Partial Class CPosition
     Public ReadOnly Property OnlyPosPk As Boolean
         Get
             Try
-                Dim fff = XObject.@Options.Contains("OnlyPosPk")
-                Return fff
+                Return XObject.@Options.Contains("OnlyPosPk")
 
             Catch ex As Exception
 

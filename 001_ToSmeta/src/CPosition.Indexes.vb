@@ -20,8 +20,7 @@ Partial Class CPosition
         Try
             ' A plain number returns at once, with dots turned into commas before CDbl. A formula
             ' such as "2*3" makes CDbl throw, which sends it to the parser in the Catch block.
-            Dim v = CDbl(Formula.Replace(".", ",")).ToString
-            Return v
+            Return CDbl(Formula.Replace(".", ",")).ToString
         Catch ex As Exception
             Dim f As String = Formula.Replace(" ", "")
             ' Bracket resolution is capped at ten passes. Nesting deeper than that, or a bracket
@@ -41,7 +40,7 @@ Partial Class CPosition
                 Return ""
             End If
             ' Closing brackets left without a partner are dropped here.
-            f = CStr(f.Replace(")", ""))
+            f = f.Replace(")", "")
             ' Splitting tries +, then -, then *, then /, so the operator found first binds
             ' loosest. "2*3+4" splits at + into "2*3" and "4", giving 6 + 4 = 10. "8/2*2" splits
             ' at * into "8/2" and "2", giving 4 * 2 = 8. A minus right after *, / or - is the

@@ -80,7 +80,7 @@ Partial Friend Class CPosition
                         ' With three slash-separated parts the first is evaluated by
                         ' DataTable.Compute, e.g. "(100*1,5/2/3)" becomes "100*1.5" and evaluates
                         ' to 150; any other part count falls through to "0".
-                        Return CStr(New System.Data.DataTable().Compute(text(0).Trim.Replace(",", "."), Nothing)).ToString.Replace(",", ".")
+                        Return CStr(New System.Data.DataTable().Compute(text(0).Trim.Replace(",", "."), Nothing)).Replace(",", ".")
                     End If
                 End If
             Catch ex As Exception

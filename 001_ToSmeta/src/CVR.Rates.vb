@@ -100,16 +100,16 @@ Partial Friend Class CVR
                     ' "1-1...1-5", after the ellipsis character is normalised to three dots.
                     Dim SubTab As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(F1.@Caption.Replace("…", "..."), "(\d+-\d+\.\.\.\d+-\d+|\d+-\d+)")
                     For Each S As Text.RegularExpressions.Match In SubTab
-                        If CStr(S.Value) = CStr(Colon) Then
+                        If S.Value = Colon Then
                             VR = F1.@VR
                             TR = F1.@TR
                             Return F1.@IdSR
-                        ElseIf CStr(S.Value).Contains("...") Then
+                        ElseIf S.Value.Contains("...") Then
                             ' For range "1-1...1-5", the numbers after a dash are "1" and "5".
                             ' SubFirstNumber is the leading "2" of FirstNumber, and 2 lies within
                             ' 1..5, so this candidate is returned.
                             Dim SubColon As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(S.Value, "((?<=-)\d+)")
-                            Dim SubFirstNumber As String = Text.RegularExpressions.Regex.Matches(CStr(FirstNumber), "(^\d+)")(0).Value
+                            Dim SubFirstNumber As String = Text.RegularExpressions.Regex.Matches(FirstNumber, "(^\d+)")(0).Value
                             If CDbl(SubFirstNumber) >= CInt(SubColon(0).Value) And CInt(SubFirstNumber) <= CInt(SubColon(1).Value) Then
                                 VR = F1.@VR
                                 TR = F1.@TR
@@ -161,8 +161,7 @@ Partial Friend Class CVR
         Get
             ' Searches the shared VRS2020 document by this ID and returns Nothing when no Vid_Rab
             ' matches.
-            Dim x As String = (From x1 In VRS2020.<Vids_Rab>.<VidRab_Group>.<Vid_Rab> Where x1.@ID = ID Select x1.@Category).FirstOrDefault
-            Return x
+            Return (From x1 In VRS2020.<Vids_Rab>.<VidRab_Group>.<Vid_Rab> Where x1.@ID = ID Select x1.@Category).FirstOrDefault
         End Get
     End Property
 

@@ -28,7 +28,7 @@ Partial Class CChapter
             Dim a = New List(Of CPosition)
             ' Each read builds a fresh list of new CPosition objects, keeping Position and Header
             ' children in document order.
-            For Each Pos In (From P In XChapter.Elements Where CType(P, XElement).Name.LocalName = "Position" Or CType(P, XElement).Name.LocalName = "Header")
+            For Each Pos In (From P In XChapter.Elements Where P.Name.LocalName = "Position" Or P.Name.LocalName = "Header")
                 Dim s = New CPosition(Pos, Me)
                 a.Add(s)
             Next

@@ -10,7 +10,7 @@ Public Class CReplace
     Public Property Value As String Implements ISRUReplace.Value
         Get
             ' Exposed in upper case, while ReplaceValue returns the stored casing.
-            Return CStr(Val.ToUpper)
+            Return Val.ToUpper
         End Get
         Set(values As String)
             Val = values
@@ -21,7 +21,7 @@ Public Class CReplace
         Get
             ' An empty replacement falls back to the original value.
             If Repl = "" Then
-                Return CStr(Val)
+                Return Val
             Else
                 Return Repl
             End If
