@@ -39,74 +39,74 @@ namespace ConvertGS
 
             while (true)
             {
-            Console.Title = "Сметный конвертер";
-            Console.Clear();
-            Console.WriteLine($" Версия ToSmeta: {Module1.GetVersion()}");
-            Console.WriteLine($" Рабочая папка: {WorkPath}");
-            Console.WriteLine(FileInfo());
-            Console.WriteLine();
-            Console.WriteLine("_______________Выберите действие________________");
-            Console.WriteLine();
-            Console.WriteLine(@" 1 - Загрузить файл сметы");
-            Console.WriteLine(@" 2 - Конвертировать в Smeta.ru(Б) (XML)");
-            Console.WriteLine(@" 3 - Конвертировать в Атомсмета(Б) (XML)");
-            Console.WriteLine(@" 4 - Конвертировать в Гранд (XML)");
-            Console.WriteLine(@" 5 - Конвертировать в Smeta.ru (Р) (XML)");
-            Console.WriteLine(@" 6 - Конвертировать в Атомсмета (Р) (XML)");
-            Console.WriteLine(@" 7 - Конвертировать в Smeta.ru (БР) (XML)");
-            Console.WriteLine(@" 8 - Конвертировать в Атомсмета (БР) (XML)");
-            Console.WriteLine(@" 9 - Удалить файлы");
-            Console.WriteLine(@" 0 - <<Выход>>");
+                Console.Title = "Сметный конвертер";
+                Console.Clear();
+                Console.WriteLine($" Версия ToSmeta: {Module1.GetVersion()}");
+                Console.WriteLine($" Рабочая папка: {WorkPath}");
+                Console.WriteLine(FileInfo());
+                Console.WriteLine();
+                Console.WriteLine("_______________Выберите действие________________");
+                Console.WriteLine();
+                Console.WriteLine(@" 1 - Загрузить файл сметы");
+                Console.WriteLine(@" 2 - Конвертировать в Smeta.ru(Б) (XML)");
+                Console.WriteLine(@" 3 - Конвертировать в Атомсмета(Б) (XML)");
+                Console.WriteLine(@" 4 - Конвертировать в Гранд (XML)");
+                Console.WriteLine(@" 5 - Конвертировать в Smeta.ru (Р) (XML)");
+                Console.WriteLine(@" 6 - Конвертировать в Атомсмета (Р) (XML)");
+                Console.WriteLine(@" 7 - Конвертировать в Smeta.ru (БР) (XML)");
+                Console.WriteLine(@" 8 - Конвертировать в Атомсмета (БР) (XML)");
+                Console.WriteLine(@" 9 - Удалить файлы");
+                Console.WriteLine(@" 0 - <<Выход>>");
 
-            // Any key not listed falls to default and still reaches the pause and the redraw
-            // below.
-            switch (Console.ReadKey().KeyChar)
-            {
-                case '1':
-                    Console.WriteLine(FileIn());
-                    // Going round the loop right away redraws the header and file table, so a newly
-                    // loaded file shows at once without the key pause that the other actions get.
-                    continue;
-                case '2':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eSmetaRUXML));
-                    break;
-                case '3':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eAtomXML));
-                    break;
-                case '4':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eGrandXML));
-                    break;
-                case '5':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eSmetaRUXMLRes));
-                    break;
-                case '6':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eAtomXMLRes));
-                    break;
-                case '7':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eSmetaRUXMLAll));
-                    break;
-                case '8':
-                    Console.Clear();
-                    Console.WriteLine(ToFormat(EType.eAtomXMLAll));
-                    break;
-                case '9':
-                    Console.Clear();
-                    Console.WriteLine(DelTest());
-                    break;
-                case '0':
-                    Environment.Exit(0);
-                    break;
-                default:
-                    break;
-            };
+                // Any key not listed falls to default and still reaches the pause and the redraw
+                // below.
+                switch (Console.ReadKey().KeyChar)
+                {
+                    case '1':
+                        Console.WriteLine(FileIn());
+                        // Going round the loop right away redraws the header and file table, so a newly
+                        // loaded file shows at once without the key pause that the other actions get.
+                        continue;
+                    case '2':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eSmetaRUXML));
+                        break;
+                    case '3':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eAtomXML));
+                        break;
+                    case '4':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eGrandXML));
+                        break;
+                    case '5':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eSmetaRUXMLRes));
+                        break;
+                    case '6':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eAtomXMLRes));
+                        break;
+                    case '7':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eSmetaRUXMLAll));
+                        break;
+                    case '8':
+                        Console.Clear();
+                        Console.WriteLine(ToFormat(EType.eAtomXMLAll));
+                        break;
+                    case '9':
+                        Console.Clear();
+                        Console.WriteLine(DelTest());
+                        break;
+                    case '0':
+                        Environment.Exit(0);
+                        break;
+                    default:
+                        break;
+                }
 
-            Console.ReadKey();
+                Console.ReadKey();
             }
         }
 
@@ -227,15 +227,15 @@ namespace ConvertGS
                 {
                     try
                     {
-                    // A CSmeta is built for every file, including the two names filtered out just
-                    // below, before the filter runs.
-                    var smt = new CSmeta(FIn.FullName);
+                        // A CSmeta is built for every file, including the two names filtered out just
+                        // below, before the filter runs.
+                        var smt = new CSmeta(FIn.FullName);
 
-                    // Data.xml and Properties.txt are kept out of the table.
-                    if (FIn.Name != "Data.xml" && FIn.Name != "Properties.txt")
-                    {
-                        Text += $"* {ShortFilenName(smt.FileName, 64)} * {ValueByWidth(smt.FileSize.ToString(), 9, true)} * {ValueByWidth(smt.FileType.ToString(), 10)} * {ValueByWidth(smt.PosCount.ToString(), 7, true)} * {ValueByWidth(smt.Supported.ToString(), 6)} *" + "\r\n";
-                    }
+                        // Data.xml and Properties.txt are kept out of the table.
+                        if (FIn.Name != "Data.xml" && FIn.Name != "Properties.txt")
+                        {
+                            Text += $"* {ShortFilenName(smt.FileName, 64)} * {ValueByWidth(smt.FileSize.ToString(), 9, true)} * {ValueByWidth(smt.FileType.ToString(), 10)} * {ValueByWidth(smt.PosCount.ToString(), 7, true)} * {ValueByWidth(smt.Supported.ToString(), 6)} *" + "\r\n";
+                        }
                     }
                     catch
                     {
