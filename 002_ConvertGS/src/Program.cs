@@ -180,7 +180,7 @@ namespace ConvertGS
         /// Width 64 and a 70-character name ending in ".xml", the range 0..59 keeps 59 characters,
         /// then "~" and ".xml" bring the result to exactly 64.
         /// </summary>
-        private static string ShortFilenName(string FName, int Width)
+        private static string ShortFileName(string FName, int Width)
         {
             FileInfo F = new FileInfo(FName);
             string Ext = F.Extension;
@@ -234,7 +234,7 @@ namespace ConvertGS
                         // Data.xml and Properties.txt are kept out of the table.
                         if (FIn.Name != "Data.xml" && FIn.Name != "Properties.txt")
                         {
-                            Text += $"* {ShortFilenName(smt.FileName, 64)} * {ValueByWidth(smt.FileSize.ToString(), 9, true)} * {ValueByWidth(smt.FileType.ToString(), 10)} * {ValueByWidth(smt.PosCount.ToString(), 7, true)} * {ValueByWidth(smt.Supported.ToString(), 6)} *" + "\r\n";
+                            Text += $"* {ShortFileName(smt.FileName, 64)} * {ValueByWidth(smt.FileSize.ToString(), 9, true)} * {ValueByWidth(smt.FileType.ToString(), 10)} * {ValueByWidth(smt.PosCount.ToString(), 7, true)} * {ValueByWidth(smt.Supported.ToString(), 6)} *" + "\r\n";
                         }
                     }
                     catch
