@@ -46,14 +46,14 @@ Partial Friend Class CResource
                 ' carry the same value within one record. Parent must be set before this getter
                 ' runs, because it is dereferenced here and in many fields below.
                 Dim PodNumber As String = Me.Parent.PodNumber
-                ' Despite its name, this variable receives the extra CostLevel_Index block and is
+                ' This variable receives the extra CostLevel_Index block and is
                 ' placed under Indexes. It stays Nothing outside MTSN mode.
-                Dim Costlevel_Pos As XElement = Nothing
-                ' Despite its name, this variable receives the extra CostLevel_Pos block and is
+                Dim CostLevel_Index2 As XElement = Nothing
+                ' This variable receives the extra CostLevel_Pos block and is
                 ' placed under PositionCosts. It stays Nothing outside MTSN mode, and LINQ to XML
                 ' skips null embedded content, so the Position then has exactly one cost level and
                 ' one index block.
-                Dim Costlevel_Pos_ As Object = Nothing
+                Dim CostLevel_Pos2 As Object = Nothing
                 ' Only in MTSN mode does each record get a second cost level and index keyed by
                 ' Smeta.SmetaRUVC2, next to the base pair keyed by Smeta.SmetaRUVC.
                 ' SmetaRUIndexRes and Parent.SmetaRUIndex are read only inside this branch, so
@@ -65,7 +65,7 @@ Partial Friend Class CResource
                     ' constants. Only the ID differs, SmetaRUVC2 instead of SmetaRUVC. A change to
                     ' the constant fields of one block therefore has to be copied into the other
                     ' to keep them alike.
-                    Costlevel_Pos_ = <CostLevel_Pos ID=<%= Smeta.SmetaRUVC2 %>>
+                    CostLevel_Pos2 = <CostLevel_Pos ID=<%= Smeta.SmetaRUVC2 %>>
                                          <ZONE_NAME/>
                                          <ID_LEVEL_VC>0</ID_LEVEL_VC>
                                          <BA>0</BA>
@@ -158,7 +158,7 @@ Partial Friend Class CResource
                     ' Parent.SmetaRUIndex.ZUM2, not from this resource. PUNKTIND carries
                     ' SmetaRUIndexRes.SmetaRUTAB, and the calculation mode comes from
                     ' Smeta.SmetaRUIndexMode rather than the fixed 1 used in the base block.
-                    Costlevel_Pos = <CostLevel_Index ID=<%= Smeta.SmetaRUVC2 %>>
+                    CostLevel_Index2 = <CostLevel_Index ID=<%= Smeta.SmetaRUVC2 %>>
                                         <INDEX_GUID/>
                                         <ID_LEVEL_INDEX>0</ID_LEVEL_INDEX>
                                         <PUNKTIND><%= SmetaRUIndexRes.SmetaRUTAB %></PUNKTIND>
@@ -348,7 +348,7 @@ Partial Friend Class CResource
                                            <CURR_CENA_STORE>0</CURR_CENA_STORE>
                                            <KOEFF_TYPE>0</KOEFF_TYPE>
                                        </CostLevel_Pos>
-                                       <%= Costlevel_Pos_ %>
+                                       <%= CostLevel_Pos2 %>
                                    </PositionCosts>
                                    <Indexes>
                                        <CostLevel_Index ID=<%= Smeta.SmetaRUVC %>>
@@ -404,7 +404,7 @@ Partial Friend Class CResource
                                            <NDL/>
                                            <NDM/>
                                        </CostLevel_Index>
-                                       <%= Costlevel_Pos %>
+                                       <%= CostLevel_Index2 %>
                                    </Indexes>
                                    <Formuls>
                                        <SEA><%= "Eb+Ec+Ee" %></SEA>

@@ -2,7 +2,6 @@
 Imports System.Xml.Linq
 
 Partial Friend Class CVR
-    Inherits Object
 
     Private TAB As String = ""
     Private TABF As String = ""
